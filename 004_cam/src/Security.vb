@@ -22,7 +22,7 @@ Public Class Security
 
     With ds.Tables(0)
       If .Rows.Count > 0 Then
-        If .Rows(0).Item(0) = 1 Then Throw New Exception("User account expired")
+        If CBool(.Rows(0).Item(0)) Then Throw New Exception("User account expired")
         Return True
       Else
         Return False
