@@ -456,7 +456,7 @@ Public Class ComputerStat
         End If
 
         If CDbl(cboStatus.SelectedValue) <> 0 Then
-            If CDbl(cboRowFields.SelectedValue) <> RowField.Status Then strLinkQuery &= "&StatusID=" & cboStatus.SelectedValue
+            If CDbl(cboRowFields.SelectedValue) <> RowField.Status And CDbl(cboColumnField.SelectedValue) <> ColumnField.Status Then strLinkQuery &= "&StatusID=" & cboStatus.SelectedValue
         End If
 
         ' The last scan filter has no axis of its own, so it is always passed on when set.
@@ -508,7 +508,7 @@ Public Class ComputerStat
                     ' A new RowName closes the previous row. strLinkHot still holds that row's
                     ' link, because it is set only at the end of each iteration.
                     t = New HtmlTableCell
-                    t.InnerHtml = "<a href='" & strLinkHot & strLinkQuery & "'><strong>" & colCount & "</strong></a>"
+                    t.InnerHtml = "<a href='" & strLinkHot.Replace(Chr(34) & ")", strLinkQuery & Chr(34) & ")") & "'><strong>" & colCount & "</strong></a>"
                     t.Align = "center"
                     t.BgColor = "whitesmoke"
                     row.Cells.Add(t)
@@ -595,7 +595,7 @@ Public Class ComputerStat
             ' The loop only closes a row when the next one starts, so the last row is closed here.
             ' row is Nothing when there was no data.
             t = New HtmlTableCell
-            t.InnerHtml = "<a href='" & strLinkHot & strLinkQuery & "'><strong>" & colCount & "</strong></a>"
+            t.InnerHtml = "<a href='" & strLinkHot.Replace(Chr(34) & ")", strLinkQuery & Chr(34) & ")") & "'><strong>" & colCount & "</strong></a>"
             t.Align = "center"
             t.BgColor = "whitesmoke"
             row.Cells.Add(t)

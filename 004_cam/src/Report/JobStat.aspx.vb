@@ -212,8 +212,8 @@ Public Class JobStat
             If CDbl(cboRowFields.SelectedValue) <> 15 And CDbl(cboColumnField.SelectedValue) <> 15 Then
                 strFilterValues &= "&StatusID=" & cboStatus.SelectedValue
             End If
-        Else
-            ' Status is the only filter that is always sent. With the 0 entry selected, the link
+        ElseIf CDbl(cboRowFields.SelectedValue) <> 15 And CDbl(cboColumnField.SelectedValue) <> 15 Then
+            ' Unless status is an axis, status is always sent. With the 0 entry selected, the link
             ' carries StatusID=0; the 999 entry is passed through as 999.
             strFilterValues &= "&StatusID=0"
         End If
@@ -911,13 +911,13 @@ Public Class JobStat
 
                 Case ColumnField.SolutionCat
                     strSQL = "SELECT CatID, CatName FROM SolutionCats "
-                    ' Adds a 0 entry to the solution headers.
-                    strSQL &= "UNION SELECT 0, N'< 空 >' "
+                    ' Adds the entry of jobs without a solution (ColID -1 in GetData) to the solution headers.
+                    strSQL &= "UNION SELECT -1, N'< 未設定 >' "
                     strSQL &= "ORDER BY CatName"
 
                 Case ColumnField.SolutionSubCat
                     strSQL = "SELECT SubCatID, SubCatName FROM SolutionSubCats "
-                    strSQL &= "UNION SELECT 0, N'< 空 >' "
+                    strSQL &= "UNION SELECT -1, N'< 未設定 >' "
                     strSQL &= "ORDER BY SubCatName"
 
                 Case ColumnField.Status

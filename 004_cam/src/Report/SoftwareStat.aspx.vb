@@ -139,7 +139,7 @@ Public Class SoftwareStat
             ' Rows arrive sorted by RowName, so all cells of one software title or group come one
             ' after another, and a change of name closes the previous table row. Without the ORDER
             ' BY in GetData one title would be split over several table rows.
-            If objRow("RowName") <> LastRowName Then
+            If objTr Is Nothing OrElse objRow("RowName") <> LastRowName Then
 
                 ' 上一行为汇总行
                 If Not objTr Is Nothing Then
@@ -575,7 +575,7 @@ Public Class SoftwareStat
                         strSQL &= "ComputerName AS ColName, "
                 End Select
 
-                strSQL &= "SUM(CASE WHEN Computers.ComputerName IS NULL THEN 0 ELSE 1 END) AS ComputerCount "
+                strSQL &= "SUM(CASE WHEN ComSoft.ComputerName IS NULL THEN 0 ELSE 1 END) AS ComputerCount "
                 strSQL &= "from ("
 
                 ' The cross join pairs every software title with every computer. The outer join to
