@@ -120,7 +120,7 @@ Namespace Peripherals
             Return SQLFilter
         End Function
 
-        Private Sub cboPageSize_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+        Private Sub cboPageSize_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cboPageSize.SelectedIndexChanged
             dgItems.PageSize = CInt(cboPageSize.SelectedValue)
             ' The page index is reset because the old index may be past the last page at the new
             ' size.

@@ -136,7 +136,6 @@ Public Class IPRange
             If Not ErrMsg = "" Then LogMsg &= ErrMsg
 
             objHelp.AddSysLog(LogMsg, LogCategory, UserName)
-            chkReload.Checked = True
         End If
 
     End Sub
@@ -171,6 +170,7 @@ Public Class IPRange
 
         If Page.IsPostBack Then
             If chkReload.Checked Then
+                chkReload.Checked = False
                 lblErrorMsg.Text = ""
                 divError.Visible = False
                 BindGrid()

@@ -423,7 +423,7 @@ Public Class GroupSearch
             trAddNew.Visible = objSec.GetPermission(Task.SoftwareGroupAdd)
 
             trAuthorize.Visible = objSec.GetPermission(Task.SoftwareAuthorization)
-            trDeauthorize.Visible = cmdAuthorized.Visible
+            trDeauthorize.Visible = trAuthorize.Visible
 
             trDelete.Visible = objSec.GetPermission(Task.SoftwareGroupDelete)
 

@@ -1,0 +1,27 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="EditCat.aspx.vb" Inherits="cam.Peripherals.EditCat" %>
+<html>
+<head>
+<title>外设种类</title>
+<meta http-equiv="Content-Type" content="text/html; charset=utf-8">
+<script src="../scripts/cam.js"></script>
+</head>
+<body onload="catPopupDone('txtCatID')">
+<form id="Form1" method="post" runat="server">
+<h3>外设种类</h3>
+<div id="divError" runat="server" visible="false"><asp:Label id="lblErrorMsg" runat="server" ForeColor="Red" /></div>
+<table cellpadding="2" width="100%">
+  <tr><td nowrap>种类名称</td>
+    <td><asp:TextBox id="txtName" runat="server" MaxLength="50" />
+      <asp:RequiredFieldValidator id="RequiredFieldValidator1" runat="server" ControlToValidate="txtName"
+          ErrorMessage="请输入种类名称" Display="Dynamic" /></td></tr>
+  <tr><td></td>
+    <td><asp:Button id="cmdSave" runat="server" Text="贮存" /> <input type="button" value="关闭" onclick="window.close()"></td></tr>
+</table>
+<span style="display:none">
+  <asp:TextBox id="txtCatID" runat="server">0</asp:TextBox>
+  <asp:Label id="lblName" runat="server" />
+  <asp:CheckBox id="chkClose" runat="server" />
+</span>
+</form>
+</body>
+</html>
