@@ -1,0 +1,31 @@
+<%@ Page Language="vb" AutoEventWireup="false" Codebehind="RoleAddTasks.aspx.vb" Inherits="cam.RoleAddTasks" %>
+<html>
+<head>
+<title>授权</title>
+<meta http-equiv="Content-Type" content="text/html; charset=utf-8">
+<script src="../scripts/cam.js"></script>
+</head>
+<body onload="popupDone()">
+<form id="Form1" method="post" runat="server">
+<h3>授权以下权限予职务 '<asp:Label id="lblRole" runat="server" />'</h3>
+<div id="divError" runat="server" visible="false"><asp:Label id="lblErrorMsg" runat="server" ForeColor="Red" /></div>
+<asp:DataGrid id="dgItems" runat="server" AutoGenerateColumns="False" DataKeyField="TaskID" CellPadding="3" BorderWidth="1">
+  <HeaderStyle BackColor="#DDDDDD" Font-Bold="True" />
+  <Columns>
+    <asp:TemplateColumn>
+      <ItemTemplate>
+        <asp:CheckBox id="chkSelect" runat="server" />
+      </ItemTemplate>
+    </asp:TemplateColumn>
+    <asp:BoundColumn HeaderText="权限组" DataField="GroupName" />
+    <asp:BoundColumn HeaderText="权限" DataField="TaskName" />
+  </Columns>
+</asp:DataGrid>
+<p><asp:Button id="cmdSave" runat="server" Text="授权" /> <input type="button" value="关闭" onclick="window.close()"></p>
+<div style="display:none">
+  <asp:Label id="lblRoleID" runat="server" />
+  <asp:CheckBox id="chkClose" runat="server" />
+</div>
+</form>
+</body>
+</html>
