@@ -154,7 +154,6 @@ Public Class JobEdit
                 If Not .IsNull("Address") Then Me.txtAddress.Text = CType(.Item("Address"), String)
                 If Not .IsNull("RefNo") Then Me.txtRefNo.Text = CType(.Item("RefNo"), String)
                 If Not .IsNull("Responsible") Then Me.txtResponsible.Text = CType(.Item("Responsible"), String)
-                If Not .IsNull("UserNote") Then Me.txtUserNote.Text = CType(.Item("UserNote"), String)
 
                 Me.SetIndex(Me.cboComputer, .Item("ComputerName"))
                 Me.SetIndex(Me.cboProblem, .Item("ProblemSubCatID"))

@@ -101,7 +101,6 @@ Public Class JobLog
                 If Not .IsNull("Address") Then lblAddress.Text = Server.HtmlEncode(CStr(.Item("Address")))
                 If Not .IsNull("RefNo") Then lblRefNo.Text = Server.HtmlEncode(CStr(.Item("RefNo")))
                 If Not .IsNull("Responsible") Then lblResponsible.Text = Server.HtmlEncode(CStr(.Item("Responsible")))
-                If Not .IsNull("UserNote") Then lblUserNote.Text = Server.HtmlEncode(CStr(.Item("UserNote")))
             End With
         Catch ex As Exception
             Dim strErrMsg As String = "读取服务记录失败。"

@@ -188,7 +188,7 @@ Public Class LogEdit
         End If
 
         ' Log vars
-        If Me.lblJobID.Text = 0 Then
+        If Me.lblLogID.Text = 0 Then
             s = "新增服务记录." & vbCrLf
             s &= "日期 - '" & Me.txtDate.Text & "'." & vbCrLf
             s &= "状态 - '" & Me.cboStatus.SelectedItem.Text & "'." & vbCrLf

@@ -235,7 +235,7 @@ Public Class Problems
 
         Dim objSecurity As New Security
         ' The problem panel and its checkbox column are shown only with this permission.
-        tblSubCat.Visible = objSecurity.GetPermission(Task.RolePermissionChange)
+        tblSubCat.Visible = objSecurity.GetPermission(Task.ProblemCatEdit)
         Me.dgSubCats.Columns(0).Visible = tblSubCat.Visible
     End Sub
 

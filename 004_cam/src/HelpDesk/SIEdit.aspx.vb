@@ -221,7 +221,7 @@ Public Class SIEdit
 			Dim LogCategory As SysLogCategory
 
 			If lblSID.Text = 0 Then
-				If Not objSecure.GetPermission(Task.CallStatusAdd) Then
+				If Not objSecure.GetPermission(Task.SIAdd) Then
 					lblErrorMsg.Text = "新增服务供货商记录被拒绝"
 					divError.Visible = True
 					sLogMsg = "新增服务供货商记录被拒绝。"
@@ -232,7 +232,7 @@ Public Class SIEdit
 					Return False
 				End If
 			Else
-				If Not objSecure.GetPermission(Task.CallStatusEdit) Then
+				If Not objSecure.GetPermission(Task.SIEdit) Then
 					lblErrorMsg.Text = "修改服务供货商记录被拒绝"
 					divError.Visible = True
 					sLogMsg = "修改服务供货商记录被拒绝。"

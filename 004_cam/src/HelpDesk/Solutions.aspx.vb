@@ -220,7 +220,7 @@ Namespace HelpDesk
             BindSubCats()
 
             objSecure = New Security
-            tblSubCat.Visible = objSecure.GetPermission(Task.RolePermissionChange)
+            tblSubCat.Visible = objSecure.GetPermission(Task.SolutionCatEdit)
             dgSubCats.Columns(0).Visible = tblSubCat.Visible
         End Sub
 

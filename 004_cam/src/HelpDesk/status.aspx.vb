@@ -242,13 +242,13 @@ Namespace HelpDesk
                     Response.Redirect("../../expired.aspx")
                 Else
                     trNew.Visible = objSec.GetPermission(Task.CallStatusAdd)
-                    trDel.Visible = objSec.GetPermission(Task.CallStatusEdit)
+                    trDel.Visible = objSec.GetPermission(Task.CallStatusDelete)
                     dgItems.Columns(0).Visible = trDel.Visible
 
                     ToggleActionTable()
 
-                    ' Without SIEdit, clearing the URL fields leaves status names as plain text.
-                    If Not objSec.GetPermission(Task.SIEdit) Then
+                    ' Without CallStatusEdit, clearing the URL fields leaves status names as plain text.
+                    If Not objSec.GetPermission(Task.CallStatusEdit) Then
                         Dim hcName As HyperLinkColumn = dgItems.Columns(1)
                         hcName.DataNavigateUrlField = ""
                         hcName.DataNavigateUrlFormatString = ""
