@@ -992,8 +992,8 @@ Namespace Computer
             Try
                 Dim strSQL As String
                 strSQL = "UPDATE Computers SET "
-                If IsNumeric(Me.txtMAVendor.Text) Then
-                    strSQL &= "MAVendor = " & ToSqlNumber(Me.txtMAVendor.Text) & ", "
+                If IsNumeric(Me.txtMAVendor4Update.Text) Then
+                    strSQL &= "MAVendor = " & ToSqlNumber(Me.txtMAVendor4Update.Text) & ", "
                 Else
                     strSQL &= "MAVendor = NULL, "
                 End If
@@ -1002,13 +1002,13 @@ Namespace Computer
                 Else
                     strSQL &= "MAStartDate = NULL, "
                 End If
-                If IsDate(Me.txtMAExpiryDate.Text) Then
-                    strSQL &= "MAExpiryDate = '" & Convert.ToDateTime(Me.txtMAExpiryDate.Text).ToString("yyyy-MM-dd") & "', "
+                If IsDate(Me.txtMAExpiryDate4Update.Text) Then
+                    strSQL &= "MAExpiryDate = '" & Convert.ToDateTime(Me.txtMAExpiryDate4Update.Text).ToString("yyyy-MM-dd") & "', "
                 Else
                     strSQL &= "MAExpiryDate = NULL, "
                 End If
-                If Me.txtMANo.Text.Trim <> "" Then
-                    strSQL &= "MANo = N'" & Me.txtMANo.Text.Trim.Replace("'", "''") & "' "
+                If Me.txtMANo4Update.Text.Trim <> "" Then
+                    strSQL &= "MANo = N'" & Me.txtMANo4Update.Text.Trim.Replace("'", "''") & "' "
                 Else
                     strSQL &= "MANo = NULL "
                 End If
@@ -1019,10 +1019,10 @@ Namespace Computer
                     ErrMsg &= vbCrLf
                     ErrMsg &= Computers
                     ErrMsg &= vbCrLf
-                    ErrMsg &= "服务供货商 变更为'" & Me.txtMAVendor.Text.Trim & "'" & vbCrLf
+                    ErrMsg &= "服务供货商 变更为'" & Me.txtMAVendor4Update.Text.Trim & "'" & vbCrLf
                     ErrMsg &= "保修合约开始日期变更为'" & Me.txtMAStartDate4Update.Text.Trim & "'" & vbCrLf
-                    ErrMsg &= "保修合约终止日期变更为'" & Me.txtMAExpiryDate.Text.Trim & "'" & vbCrLf
-                    ErrMsg &= "保修合约编号变更为'" & Me.txtMANo.Text.Trim & "'"
+                    ErrMsg &= "保修合约终止日期变更为'" & Me.txtMAExpiryDate4Update.Text.Trim & "'" & vbCrLf
+                    ErrMsg &= "保修合约编号变更为'" & Me.txtMANo4Update.Text.Trim & "'"
                     Me.objHelp.AddSysLog(ErrMsg, SysLogCategory.Modification, Me.UserName)
 
                     Me.lblErrorMsg.Text &= "计算机记录已修改."
@@ -1044,25 +1044,25 @@ Namespace Computer
             Try
                 Dim strSQL As String
                 strSQL = "UPDATE Computers SET "
-                If Me.txtVendor.Text.Trim <> "" Then
-                    strSQL &= "Vendor = N'" & Me.txtVendor.Text.Trim.Replace("'", "''") & "', "
+                If Me.txtVendor4Update.Text.Trim <> "" Then
+                    strSQL &= "Vendor = N'" & Me.txtVendor4Update.Text.Trim.Replace("'", "''") & "', "
                 Else
                     strSQL &= "Vendor = NULL, "
                 End If
-                If IsDate(Me.txtPODate.Text) Then
-                    strSQL &= "PurchaseDate = '" & Convert.ToDateTime(Me.txtPODate.Text).ToString("yyyy-MM-dd") & "', "
+                If IsDate(Me.txtPODate4Update.Text) Then
+                    strSQL &= "PurchaseDate = '" & Convert.ToDateTime(Me.txtPODate4Update.Text).ToString("yyyy-MM-dd") & "', "
                 Else
                     strSQL &= "PurchaseDate = NULL, "
                 End If
 
-                If Me.txtPO.Text.Trim <> "" Then
-                    strSQL &= "PONo = N'" & Me.txtPO.Text.Trim.Replace("'", "''") & "', "
+                If Me.txtPO4Update.Text.Trim <> "" Then
+                    strSQL &= "PONo = N'" & Me.txtPO4Update.Text.Trim.Replace("'", "''") & "', "
                 Else
                     strSQL &= "PONo = NULL, "
                 End If
 
-                If Me.txtInvoiceNo.Text.Trim <> "" Then
-                    strSQL &= "InvoiceNo = N'" & Me.txtInvoiceNo.Text.Trim.Replace("'", "''") & "' "
+                If Me.txtInvoiceNo4Update.Text.Trim <> "" Then
+                    strSQL &= "InvoiceNo = N'" & Me.txtInvoiceNo4Update.Text.Trim.Replace("'", "''") & "' "
                 Else
                     strSQL &= "InvoiceNo = NULL "
                 End If
@@ -1074,9 +1074,9 @@ Namespace Computer
                     ErrMsg &= vbCrLf
                     ErrMsg &= Computers
                     ErrMsg &= vbCrLf
-                    ErrMsg &= "锁售商变更为'" & Me.txtVendor.Text.Trim & "'" & vbCrLf
-                    ErrMsg &= "发票日期变更为'" & Me.txtPODate.Text.Trim & "'" & vbCrLf
-                    ErrMsg &= "发票编号变更为'" & Me.txtInvoiceNo.Text.Trim & "'"
+                    ErrMsg &= "锁售商变更为'" & Me.txtVendor4Update.Text.Trim & "'" & vbCrLf
+                    ErrMsg &= "发票日期变更为'" & Me.txtPODate4Update.Text.Trim & "'" & vbCrLf
+                    ErrMsg &= "发票编号变更为'" & Me.txtInvoiceNo4Update.Text.Trim & "'"
                     Me.objHelp.AddSysLog(ErrMsg, SysLogCategory.Modification, Me.UserName)
 
                     Me.lblErrorMsg.Text &= "计算机记录已修改."

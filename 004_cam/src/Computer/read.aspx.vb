@@ -426,7 +426,7 @@ Public Class Read
             sSQL = "SELECT TOP 1 LogTime "
             sSQL &= "FROM ScanLog "
             sSQL &= "WHERE ComputerName = '" & lblComputerName.Text.Replace("'", "''") & "' AND "
-            sSQL &= "Status = '计算机Scan' "
+            sSQL &= "Status = 'Computer Scan' "
             sSQL &= "ORDER BY LogTime DESC "
 
             dt = objHelp.GetDataSet(sSQL).Tables(0)

@@ -159,6 +159,7 @@ Public Class WebSession
     Private Function Send(ByVal Address As String, ByVal Form As Dictionary(Of String, String)) As String
         Dim req As HttpWebRequest = CType(WebRequest.Create(Address), HttpWebRequest)
         req.CookieContainer = Cookies
+        req.UserAgent = "Mozilla/5.0 (ValdeNor tests)"
         req.AllowAutoRedirect = True
         req.Timeout = 300000
         If Not Form Is Nothing Then
