@@ -105,8 +105,7 @@ Public Class Service1
     Private Function GetReader() As StreamReader
         Try
             Dim strFilename As String
-            strFilename = Application.StartupPath
-            strFilename &= "\init.config"
+            strFilename = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "init.config")
             If File.Exists(strFilename) Then
                 Return New StreamReader(strFilename)
             End If
@@ -342,8 +341,7 @@ Public Class Service1
     Private Sub ScanMe()
         ocxEventLog.WriteEntry("ValdeNor Scanning Task started.")
         Try
-            Dim strFilename As String = Application.StartupPath
-            strFilename &= "\init.config"
+            Dim strFilename As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "init.config")
             Dim agent As New Agent
             ' A missing file is only logged, and the scan still runs with that path.
             If Not File.Exists(strFilename) Then

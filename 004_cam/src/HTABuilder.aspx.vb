@@ -31,7 +31,7 @@ Public Class HTABuilder
 
         server = Request.ServerVariables("SERVER_NAME")
         appPath = Request.ApplicationPath
-        appUrl = "http://" & server & appPath
+        appUrl = "http://" & server & IIf(Request.ServerVariables("SERVER_PORT") = "80", "", ":" & Request.ServerVariables("SERVER_PORT")) & appPath
 
         sr = "<html>" & cr
 

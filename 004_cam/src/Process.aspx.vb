@@ -713,12 +713,13 @@ Public Class Process
                             End If
                         End If
                     End If
+                    Exit Sub
                 End If
             End If
 
             ScanLog = New ScanLogWriter()
             ScanLog.ComputerName = lblComputerName.Text
-            ScanLog.Status = "计算机扫瞄"
+            ScanLog.Status = "Computer Scan"
             ScanLog.UserName = "系统"
             ScanLog.Append()
 
