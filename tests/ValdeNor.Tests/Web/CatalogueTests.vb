@@ -22,44 +22,23 @@ Namespace Web
     Public Class CatalogueTests
         Private Tag As String
 
-        Private Shared Function Dsn() As String
-            Dim config As New Xml.XmlDocument
-            config.Load(Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", "..", "004_cam", "src", "web.config"))
-            Return config.SelectSingleNode("//appSettings/add[@key='dsn']").Attributes("value").Value
-        End Function
-
-        Private Shared Function Sql(ByVal Statement As String, ByVal ParamArray Values() As Object) As DataTable
-            Dim da As New SqlDataAdapter(Statement, Dsn())
-            For i As Integer = 0 To Values.Length - 1
-                da.SelectCommand.Parameters.AddWithValue("@p" & i, Values(i))
-            Next
-            Sql = New DataTable
-            da.Fill(Sql)
-        End Function
-
-        Private Shared Function Scalar(ByVal Statement As String, ByVal ParamArray Values() As Object) As Object
-            Dim t As DataTable = Sql(Statement, Values)
-            If t.Rows.Count = 0 Then Return Nothing
-            Return t.Rows(0)(0)
-        End Function
-
         <OneTimeSetUp()> Public Sub MakeTag()
             Tag = "CAT" & Guid.NewGuid().ToString("N").Substring(0, 5).ToUpper
         End Sub
 
         <OneTimeTearDown()> Public Sub RemoveRows()
             Dim pattern As String = Tag & "%"
-            Sql("DELETE FROM Computers WHERE ComputerName LIKE @p0", pattern)
-            Sql("DELETE FROM Software WHERE Description LIKE @p0", pattern)
-            Sql("DELETE FROM SoftwareGroups WHERE GroupName LIKE @p0", pattern)
-            Sql("DELETE FROM Depts WHERE DeptName LIKE @p0", pattern)
-            Sql("DELETE FROM MachineTypes WHERE TypeName LIKE @p0", pattern)
-            Sql("DELETE FROM Peripherals WHERE Description LIKE @p0", pattern)
-            Sql("DELETE FROM Brands WHERE Brand LIKE @p0", pattern)
-            Sql("DELETE FROM Cats WHERE Category LIKE @p0", pattern)
-            Sql("DELETE FROM Sites WHERE SiteName LIKE @p0", pattern)
-            Sql("DELETE FROM Users WHERE UserName LIKE @p0", pattern)
-            Sql("DELETE FROM Roles WHERE RoleName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Computers WHERE ComputerName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Software WHERE Description LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM SoftwareGroups WHERE GroupName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Depts WHERE DeptName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM MachineTypes WHERE TypeName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Peripherals WHERE Description LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Brands WHERE Brand LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Cats WHERE Category LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Sites WHERE SiteName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Users WHERE UserName LIKE @p0", pattern)
+            SiteDb.Query("DELETE FROM Roles WHERE RoleName LIKE @p0", pattern)
         End Sub
 
 #Region " Helpers "
@@ -67,7 +46,7 @@ Namespace Web
         ''' <summary>A software title as a scan stores it; returns its SoftwareID.</summary>
         Private Function NewSoftware(ByVal Name As String, Optional ByVal CAL As Integer = -1) As Integer
             Dim id As Integer = New Random().Next(5000000, 5999999)
-            Sql("INSERT INTO Software (SoftwareID, Description, Version, Approved, CAL, ShowOnComputer) VALUES (@p0, @p1, '1.0', @p2, @p3, 1)",
+            SiteDb.Query("INSERT INTO Software (SoftwareID, Description, Version, Approved, CAL, ShowOnComputer) VALUES (@p0, @p1, '1.0', @p2, @p3, 1)",
                 id, Tag & Name, If(CAL >= 0, 1, 0), Math.Max(CAL, 0))
             Return id
         End Function
@@ -123,7 +102,7 @@ Namespace Web
         End Function
 
         Private Function Id(ByVal Table As String, ByVal Key As String, ByVal NameColumn As String, ByVal Name As String) As Integer
-            Return CInt(Scalar("SELECT " & Key & " FROM " & Table & " WHERE " & NameColumn & " = @p0", Tag & Name))
+            Return CInt(SiteDb.Scalar("SELECT " & Key & " FROM " & Table & " WHERE " & NameColumn & " = @p0", Tag & Name))
         End Function
 
         ''' <summary>A department made through its popup; returns its DeptID.</summary>
@@ -158,11 +137,11 @@ Namespace Web
         Private Function UserWith(ByVal ParamArray Tasks() As Integer) As WebSession
             Dim uid As Integer = New Random().Next(20000, 32000)
             Dim hash As String = BitConverter.ToString(System.Security.Cryptography.SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes("pw"))).Replace("-", "")
-            Sql("INSERT INTO Roles (RoleID, RoleName) VALUES (@p0, @p1)", uid, Tag & "r" & uid)
-            Sql("INSERT INTO Users (UserID, UserName, DisplayName, Pwd, Expired) VALUES (@p0, @p1, @p1, @p2, 0)", uid, Tag & "u" & uid, hash)
-            Sql("INSERT INTO RoleMembers (RoleID, MemberID) VALUES (@p0, @p0)", uid)
+            SiteDb.Query("INSERT INTO Roles (RoleID, RoleName) VALUES (@p0, @p1)", uid, Tag & "r" & uid)
+            SiteDb.Query("INSERT INTO Users (UserID, UserName, DisplayName, Pwd, Expired) VALUES (@p0, @p1, @p1, @p2, 0)", uid, Tag & "u" & uid, hash)
+            SiteDb.Query("INSERT INTO RoleMembers (RoleID, MemberID) VALUES (@p0, @p0)", uid)
             For Each t As Integer In Tasks
-                Sql("INSERT INTO Permissions (RoleID, TaskID) VALUES (@p0, @p1)", uid, t)
+                SiteDb.Query("INSERT INTO Permissions (RoleID, TaskID) VALUES (@p0, @p1)", uid, t)
             Next
             Return WebSession.LogIn(Tag & "u" & uid, "pw")
         End Function
@@ -228,7 +207,7 @@ Namespace Web
             Dim s As WebSession = WebSession.LogIn()
             Act(s, "Software/Search.aspx?name=" & Tag, "cmdDelete", Tag & " 删除")
             Assert.IsNull(Row(s, Tag & " 删除"))
-            Assert.AreEqual(0, CInt(Scalar("SELECT COUNT(*) FROM Software WHERE Description = @p0", Tag & " 删除")))
+            Assert.AreEqual(0, CInt(SiteDb.Scalar("SELECT COUNT(*) FROM Software WHERE Description = @p0", Tag & " 删除")))
         End Sub
 
         <Test()> Public Sub AuthoriseAndForbidSoftwareAndGroups()
@@ -237,15 +216,15 @@ Namespace Web
             Dim gid As Integer = AddGroup(s, " 授权组", 0)
             Dim list As String = "Software/Search.aspx?SoftwareID=" & sid
             Act(s, list, "cmdAuthorized", Tag & " 授权")
-            Assert.IsTrue(CBool(Scalar("SELECT Approved FROM Software WHERE SoftwareID = @p0", sid)))
+            Assert.IsTrue(CBool(SiteDb.Scalar("SELECT Approved FROM Software WHERE SoftwareID = @p0", sid)))
             Assert.AreEqual("没限制", Row(s, Tag & " 授权")(7), "authorised with no licence count")
             Act(s, list, "cmdDeauthorize", Tag & " 授权")
-            Assert.IsFalse(CBool(Scalar("SELECT Approved FROM Software WHERE SoftwareID = @p0", sid)))
+            Assert.IsFalse(CBool(SiteDb.Scalar("SELECT Approved FROM Software WHERE SoftwareID = @p0", sid)))
 
             Act(s, "oblevex/Software/GroupSearch.aspx", "cmdDeauthorize", Tag & " 授权组")
-            Assert.IsFalse(CBool(Scalar("SELECT Approved FROM SoftwareGroups WHERE GroupID = @p0", gid)))
+            Assert.IsFalse(CBool(SiteDb.Scalar("SELECT Approved FROM SoftwareGroups WHERE GroupID = @p0", gid)))
             Act(s, "", "cmdAuthorized", Tag & " 授权组")
-            Assert.IsTrue(CBool(Scalar("SELECT Approved FROM SoftwareGroups WHERE GroupID = @p0", gid)))
+            Assert.IsTrue(CBool(SiteDb.Scalar("SELECT Approved FROM SoftwareGroups WHERE GroupID = @p0", gid)))
         End Sub
 
         ''' <summary>The list's "group" link opens GroupIt for the ids its ticked rows carry.</summary>
@@ -264,7 +243,7 @@ Namespace Web
             OpenGroupIt(s, Tag & " 甲", Tag & " 乙")
             Assert.IsTrue(Save(s, "", "cboGroups", "0", "txtGroupName", Tag & " 新组", "txtCAL", "5", "chkApproved", True), s.Text("divError"))
             Dim gid As Integer = Id("SoftwareGroups", "GroupID", "GroupName", " 新组")
-            Assert.AreEqual(5, CInt(Scalar("SELECT CAL FROM SoftwareGroups WHERE GroupID = @p0", gid)))
+            Assert.AreEqual(5, CInt(SiteDb.Scalar("SELECT CAL FROM SoftwareGroups WHERE GroupID = @p0", gid)))
 
             s.GetPage("Software/Search.aspx?name=" & Tag)
             OpenGroupIt(s, Tag & " 丙")
@@ -279,11 +258,11 @@ Namespace Web
             Dim a As Integer = NewSoftware(" 分甲"), b As Integer = NewSoftware(" 分乙")
             Dim s As WebSession = WebSession.LogIn()
             Dim gid As Integer = AddGroup(s, " 分组", 0)
-            Sql("UPDATE Software SET GroupID = @p0 WHERE SoftwareID IN (@p1, @p2)", gid, a, b)
+            SiteDb.Query("UPDATE Software SET GroupID = @p0 WHERE SoftwareID IN (@p1, @p2)", gid, a, b)
             Act(s, "Software/Search.aspx?GroupID=" & gid, "cmdUngroup", Tag & " 分甲")
             Assert.IsNull(Row(s, Tag & " 分甲"))
             Assert.IsNotNull(Row(s, Tag & " 分乙"))
-            Assert.IsTrue(IsDBNull(Scalar("SELECT GroupID FROM Software WHERE SoftwareID = @p0", a)))
+            Assert.IsTrue(IsDBNull(SiteDb.Scalar("SELECT GroupID FROM Software WHERE SoftwareID = @p0", a)))
         End Sub
 
         <Test()> Public Sub ListAddAndEditSoftwareGroups()
@@ -321,7 +300,7 @@ Namespace Web
             s.SetField(Box(s, Tag & " 部一", "text"), "4")
             Assert.IsFalse(Save(s, ""))
             Assert.AreEqual("部门软件许可证分配数量是6但可用许可证数量是5. 請重新分配再贮存。", s.Text("divError"))
-            Assert.AreEqual(3, CInt(Scalar("SELECT SUM(CAL) FROM DeptCal WHERE SoftwareID = @p0 AND DeptID = @p1", sid, Id("Depts", "DeptID", "DeptName", " 部一"))))
+            Assert.AreEqual(3, CInt(SiteDb.Scalar("SELECT SUM(CAL) FROM DeptCal WHERE SoftwareID = @p0 AND DeptID = @p1", sid, Id("Depts", "DeptID", "DeptName", " 部一"))))
 
             page = "Software/DeptCAL4SoftwareGroup.aspx?id=" & gid
             s.GetPage(page)
@@ -502,7 +481,7 @@ Namespace Web
                 Dim reply As String = New StreamReader(st, Encoding.UTF8).ReadToEnd()
                 StringAssert.StartsWith("HTTP/1.1 200", reply)
             End Using
-            Assert.AreEqual(CStr(site), Convert.ToString(Scalar("SELECT SiteID FROM Computers WHERE ComputerName = @p0", Tag & "-PC")))
+            Assert.AreEqual(CStr(site), Convert.ToString(SiteDb.Scalar("SELECT SiteID FROM Computers WHERE ComputerName = @p0", Tag & "-PC")))
         End Sub
 
 #End Region
@@ -520,7 +499,7 @@ Namespace Web
                 Assert.IsFalse(Save(s, popups(i, 0), "txtName", Tag.ToLower & " 同名"), popups(i, 0) & ": names are compared without case")
                 If popups(i, 1) <> "" Then Assert.AreEqual(popups(i, 1), s.Text("divError"), popups(i, 0))
             Next
-            Assert.AreEqual(1, CInt(Scalar("SELECT COUNT(*) FROM SoftwareGroups WHERE GroupName LIKE @p0", Tag & " 同名")))
+            Assert.AreEqual(1, CInt(SiteDb.Scalar("SELECT COUNT(*) FROM SoftwareGroups WHERE GroupName LIKE @p0", Tag & " 同名")))
 
             ' A software title renamed to one that exists.
             NewSoftware(" 同名")
@@ -541,7 +520,7 @@ Namespace Web
             Dim dept As Integer = AddDept(s, " 在用部")
             Assert.IsTrue(Save(s, "MachineTypes/Edit.aspx", "txtName", Tag & " 在用型"))
             Dim gid As Integer = AddGroup(s, " 在用组", 0)
-            Sql("UPDATE Software SET GroupID = @p0 WHERE SoftwareID = @p1", gid, sid)
+            SiteDb.Query("UPDATE Software SET GroupID = @p0 WHERE SoftwareID = @p1", gid, sid)
             Assert.IsTrue(Save(s, "Peripherals/EditBrand.aspx", "txtName", Tag & " 在用牌"))
             Dim brand As String = s.Fields("txtBrandID")
             s.GetPage("Peripherals/Edit.aspx")
@@ -550,11 +529,11 @@ Namespace Web
             Dim pid As String = s.Fields("txtPeripheralID")
             Dim peripheral As String = Tag & " 在用牌 在用 " & s.Find("cboCats").SelectSingleNode("option[@selected]").InnerText.Trim
             Dim cid As Integer = New Random().Next(800000, 899999)
-            Sql("INSERT INTO Computers (ComputerID, TypeID, DeptID, ComputerName, StatusID) SELECT @p0, @p1, @p2, @p3, MIN(StatusID) FROM ComputerStatuses",
+            SiteDb.Query("INSERT INTO Computers (ComputerID, TypeID, DeptID, ComputerName, StatusID) SELECT @p0, @p1, @p2, @p3, MIN(StatusID) FROM ComputerStatuses",
                 cid, Id("MachineTypes", "TypeID", "TypeName", " 在用型"), dept, Tag & "-USED")
             Try
-                Sql("INSERT INTO ComputerSoftware (ComputerID, SoftwareID) VALUES (@p0, @p1)", cid, sid)
-                Sql("INSERT INTO ComputerPeripherals (ComputerPeripheralID, ComputerID, PeripheralID) SELECT COALESCE(MAX(ComputerPeripheralID), 0) + 1, @p0, @p1 FROM ComputerPeripherals", cid, pid)
+                SiteDb.Query("INSERT INTO ComputerSoftware (ComputerID, SoftwareID) VALUES (@p0, @p1)", cid, sid)
+                SiteDb.Query("INSERT INTO ComputerPeripherals (ComputerPeripheralID, ComputerID, PeripheralID) SELECT COALESCE(MAX(ComputerPeripheralID), 0) + 1, @p0, @p1 FROM ComputerPeripherals", cid, pid)
                 Assert.AreEqual("删除软件 '" & Tag & " 在用' 被拒绝。 有计算机纪录包含这软件。", Act(s, "Software/Search.aspx?SoftwareID=" & sid, "cmdDelete", Tag & " 在用"))
                 Assert.AreEqual("删除部门 '" & Tag & " 在用部' 被拒绝。 有计算机纪录属於这部门。", Act(s, "Departments/Search.aspx", "cmdDelete", Tag & " 在用部"))
                 Assert.AreEqual("删除计算机类型 '" & Tag & " 在用型' 被拒绝。 有计算机纪录属於这计算机类型。", Act(s, "MachineTypes/Search.aspx", "cmdDelete", Tag & " 在用型"))
@@ -562,11 +541,11 @@ Namespace Web
                 Assert.AreEqual("删除品牌 '" & Tag & " 在用牌' 被拒绝。 有外设纪录属於这品牌。", Act(s, "Peripherals/brands.aspx", "cmdDelete", Tag & " 在用牌"))
                 Assert.AreEqual("删除外设 '" & peripheral & "' 被拒绝。 有计算机纪录包含这外设.", Act(s, "Peripherals/Search.aspx?BrandID=" & brand, "cmdDelete", peripheral))
             Finally
-                Sql("DELETE FROM Computers WHERE ComputerID = @p0", cid)
+                SiteDb.Query("DELETE FROM Computers WHERE ComputerID = @p0", cid)
             End Try
             ' The three machine types a scan reports are never offered for deleting.
             s.GetPage("MachineTypes/Search.aspx")
-            For Each reserved As DataRow In Sql("SELECT TypeName FROM MachineTypes WHERE TypeID < 4").Rows
+            For Each reserved As DataRow In SiteDb.Query("SELECT TypeName FROM MachineTypes WHERE TypeID < 4").Rows
                 Assert.Throws(Of ArgumentException)(Sub() Box(s, CStr(reserved(0))), CStr(reserved(0)))
             Next
         End Sub
@@ -609,13 +588,13 @@ Namespace Web
             dept.Cookies.Add(s.Cookies.GetCookies(New Uri(WebSession.BaseUrl)))
             dept.GetPage("Departments/Edit.aspx")
             dept.SetField("txtName", Tag & " 撤销部")
-            Sql("DELETE FROM Permissions WHERE RoleID IN (SELECT RoleID FROM Roles WHERE RoleName LIKE @p0)", Tag & "%")
+            SiteDb.Query("DELETE FROM Permissions WHERE RoleID IN (SELECT RoleID FROM Roles WHERE RoleName LIKE @p0)", Tag & "%")
 
             Assert.AreEqual("删除软件被拒绝", Act(s, "", "cmdDelete", Tag & " 撤销"))
             Assert.IsFalse(s.Html.Contains("id=""cmdDelete"""))
             dept.Click("cmdSave")
             Assert.AreEqual("新增部门记录被拒绝", dept.Text("divError"))
-            Assert.AreEqual(0, CInt(Scalar("SELECT COUNT(*) FROM Depts WHERE DeptName = @p0", Tag & " 撤销部")))
+            Assert.AreEqual(0, CInt(SiteDb.Scalar("SELECT COUNT(*) FROM Depts WHERE DeptName = @p0", Tag & " 撤销部")))
         End Sub
 
 #End Region

@@ -27,33 +27,12 @@ Namespace Web
         ''' <summary>The problem calls are raised for: the first of the wizard's, picked by name as a user picks it.</summary>
         Private Problem As String
 
-        Private Shared Function Dsn() As String
-            Dim config As New Xml.XmlDocument
-            config.Load(Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", "..", "004_cam", "src", "web.config"))
-            Return config.SelectSingleNode("//appSettings/add[@key='dsn']").Attributes("value").Value
-        End Function
-
-        Private Shared Function Sql(ByVal Statement As String, ByVal ParamArray Values() As Object) As DataTable
-            Dim da As New SqlDataAdapter(Statement, Dsn())
-            For i As Integer = 0 To Values.Length - 1
-                da.SelectCommand.Parameters.AddWithValue("@p" & i, Values(i))
-            Next
-            Sql = New DataTable
-            da.Fill(Sql)
-        End Function
-
-        Private Shared Function Scalar(ByVal Statement As String, ByVal ParamArray Values() As Object) As Object
-            Dim t As DataTable = Sql(Statement, Values)
-            If t.Rows.Count = 0 Then Return Nothing
-            Return t.Rows(0)(0)
-        End Function
-
         <OneTimeSetUp()> Public Sub MakeComputer()
             Tag = "HDT" & Guid.NewGuid().ToString("N").Substring(0, 6)
             ComputerName = Tag & "-PC"
             ComputerID = New Random().Next(700000, 799999)
-            Problem = CStr(Scalar("SELECT SubCatName FROM ProblemSubCats WHERE SubCatID = (SELECT MIN(SubCatID) FROM ProblemSubCats)"))
-            Sql("INSERT INTO Computers (ComputerID, TypeID, SiteID, DeptID, ComputerName, Make, Model, SerialNo, Memory, OS, " &
+            Problem = CStr(SiteDb.Scalar("SELECT SubCatName FROM ProblemSubCats WHERE SubCatID = (SELECT MIN(SubCatID) FROM ProblemSubCats)"))
+            SiteDb.Query("INSERT INTO Computers (ComputerID, TypeID, SiteID, DeptID, ComputerName, Make, Model, SerialNo, Memory, OS, " &
                 "ServicePack, StatusID, BIOSVersion, BIOSDate, MAVendor) " &
                 "SELECT @p0, 1, MIN(SiteID), (SELECT MIN(DeptID) FROM Depts), @p1, 'Dell', 'OptiPlex 755', @p2, '2048 MB', " &
                 "'Windows XP', 'SP3', (SELECT MIN(StatusID) FROM ComputerStatuses), 'A05', '2008-03-01', (SELECT MIN(SID) FROM SI) FROM Sites",
@@ -61,8 +40,8 @@ Namespace Web
         End Sub
 
         <OneTimeTearDown()> Public Sub RemoveRows()
-            Sql("DELETE FROM Jobs WHERE ComputerName LIKE @p0", Tag & "%")
-            Sql("DELETE FROM Computers WHERE ComputerID = @p0", ComputerID)
+            SiteDb.Query("DELETE FROM Jobs WHERE ComputerName LIKE @p0", Tag & "%")
+            SiteDb.Query("DELETE FROM Computers WHERE ComputerID = @p0", ComputerID)
             RemoveTagged()
         End Sub
 
@@ -74,7 +53,7 @@ Namespace Web
             For Each table As String In {"ProblemCats.CatName", "ProblemSubCats.SubCatName", "SolutionCats.CatName", "SolutionSubCats.SubCatName",
                                          "SI.SIName", "JobStatuses.Status", "Users.UserName", "Roles.RoleName"}
                 Try
-                    Sql("DELETE FROM " & table.Split("."c)(0) & " WHERE " & table.Split("."c)(1) & " LIKE @p0", Tag & "%")
+                    SiteDb.Query("DELETE FROM " & table.Split("."c)(0) & " WHERE " & table.Split("."c)(1) & " LIKE @p0", Tag & "%")
                 Catch ex As SqlException
                     TestContext.Progress.WriteLine("left in " & table & ": " & ex.Message)
                 End Try
@@ -159,11 +138,11 @@ Namespace Web
         Private Function UserWith(ByVal ParamArray Tasks() As Task) As WebSession
             Dim id As Integer = New Random().Next(20000, 32000)
             Dim hash As String = BitConverter.ToString(System.Security.Cryptography.SHA1.Create().ComputeHash(Encoding.UTF8.GetBytes("pw"))).Replace("-", "")
-            Sql("INSERT INTO Roles (RoleID, RoleName) VALUES (@p0, @p1)", id, Tag & "r" & id)
-            Sql("INSERT INTO Users (UserID, UserName, DisplayName, Pwd, Expired) VALUES (@p0, @p1, @p1, @p2, 0)", id, Tag & "u" & id, hash)
-            Sql("INSERT INTO RoleMembers (RoleID, MemberID) VALUES (@p0, @p0)", id)
+            SiteDb.Query("INSERT INTO Roles (RoleID, RoleName) VALUES (@p0, @p1)", id, Tag & "r" & id)
+            SiteDb.Query("INSERT INTO Users (UserID, UserName, DisplayName, Pwd, Expired) VALUES (@p0, @p1, @p1, @p2, 0)", id, Tag & "u" & id, hash)
+            SiteDb.Query("INSERT INTO RoleMembers (RoleID, MemberID) VALUES (@p0, @p0)", id)
             For Each t As Task In Tasks
-                Sql("INSERT INTO Permissions (RoleID, TaskID) VALUES (@p0, @p1)", id, CInt(t))
+                SiteDb.Query("INSERT INTO Permissions (RoleID, TaskID) VALUES (@p0, @p1)", id, CInt(t))
             Next
             Return WebSession.LogIn(Tag & "u" & id, "pw")
         End Function
@@ -187,8 +166,8 @@ Namespace Web
             s.GetPage(Root & "JobLog.aspx?JobID=" & id)
             Assert.AreEqual("", s.Text("divError"))
             Assert.AreEqual(ComputerName, s.Text("lblComputerName"))
-            Assert.AreEqual(Scalar("SELECT MIN(SiteName) FROM Sites WHERE SiteID = (SELECT MIN(SiteID) FROM Sites)"), s.Text("lblSite"))
-            Assert.AreEqual(Scalar("SELECT MIN(DeptName) FROM Depts WHERE DeptID = (SELECT MIN(DeptID) FROM Depts)"), s.Text("lblDeptName"))
+            Assert.AreEqual(SiteDb.Scalar("SELECT MIN(SiteName) FROM Sites WHERE SiteID = (SELECT MIN(SiteID) FROM Sites)"), s.Text("lblSite"))
+            Assert.AreEqual(SiteDb.Scalar("SELECT MIN(DeptName) FROM Depts WHERE DeptID = (SELECT MIN(DeptID) FROM Depts)"), s.Text("lblDeptName"))
             Assert.AreEqual("Dell OptiPlex 755", s.Text("lblModel"))
             Assert.AreEqual("Windows XP SP3", s.Text("lblOS"))
             Assert.AreEqual(Tag & "-SN", s.Text("lblSerialNo"))
@@ -196,7 +175,7 @@ Namespace Web
             Assert.AreEqual("屏幕不亮", s.Text("lblDescription"))
             Assert.AreEqual("张三", s.Text("lblContact"))
             Assert.AreEqual("新记录", s.Text("lblStatus"))
-            Assert.AreEqual(Scalar("SELECT MIN(SIName) FROM SI WHERE SID = (SELECT MIN(SID) FROM SI)"), s.Text("lblSI"), "the computer's maintenance supplier")
+            Assert.AreEqual(SiteDb.Scalar("SELECT MIN(SIName) FROM SI WHERE SID = (SELECT MIN(SID) FROM SI)"), s.Text("lblSI"), "the computer's maintenance supplier")
         End Sub
 
         <Test()> Public Sub EditingACallSavesTheChangesAndShowsTheCallInTheDialog()
@@ -222,15 +201,15 @@ Namespace Web
         End Sub
 
         <Test()> Public Sub RaisingACallCanMailTheSupplier()
-            Dim old As DataTable = Sql("SELECT ID, DefaultValue FROM Defaults WHERE ID IN (1, 2)")
+            Dim old As DataTable = SiteDb.Query("SELECT ID, DefaultValue FROM Defaults WHERE ID IN (1, 2)")
             Dim listener As New TcpListener(IPAddress.Loopback, 25)
             Dim mail As New StringBuilder
             listener.Start()
             Dim server As New Threading.Thread(Sub() FakeSmtp(listener, mail)) With {.IsBackground = True}
             server.Start()
             Try
-                Sql("UPDATE Defaults SET DefaultValue = 'localhost' WHERE ID = 1")
-                Sql("UPDATE Defaults SET DefaultValue = 'helpdesk@example.com' WHERE ID = 2")
+                SiteDb.Query("UPDATE Defaults SET DefaultValue = 'localhost' WHERE ID = 1")
+                SiteDb.Query("UPDATE Defaults SET DefaultValue = 'helpdesk@example.com' WHERE ID = 2")
                 Dim s As WebSession = WebSession.LogIn()
                 s.GetPage(Root & "JobEdit.aspx?ComputerID=" & ComputerID)
                 Assert.AreEqual("on", s.Fields("chkSendMail"), "mailing is offered once a mail server is set")
@@ -240,11 +219,11 @@ Namespace Web
                 Assert.IsTrue(server.Join(10000), "no mail arrived")
             Finally
                 For Each r As DataRow In old.Rows
-                    Sql("UPDATE Defaults SET DefaultValue = @p0 WHERE ID = @p1", r("DefaultValue"), r("ID"))
+                    SiteDb.Query("UPDATE Defaults SET DefaultValue = @p0 WHERE ID = @p1", r("DefaultValue"), r("ID"))
                 Next
                 listener.Stop()
             End Try
-            StringAssert.Contains(CStr(Scalar("SELECT MIN(Email) FROM SI WHERE SID = (SELECT MIN(SID) FROM SI)")), mail.ToString(), "to the computer's supplier")
+            StringAssert.Contains(CStr(SiteDb.Scalar("SELECT MIN(Email) FROM SI WHERE SID = (SELECT MIN(SID) FROM SI)")), mail.ToString(), "to the computer's supplier")
             StringAssert.Contains(ComputerName, mail.ToString())
             StringAssert.Contains("不能开机", mail.ToString())
         End Sub
@@ -286,10 +265,10 @@ Namespace Web
         End Sub
 
         <Test()> Public Sub TheCallListIsFilteredSortedAndPaged()
-            Dim first As Integer = CInt(Scalar("SELECT ISNULL(MAX(JobID), 0) FROM Jobs")) + 1000
+            Dim first As Integer = CInt(SiteDb.Scalar("SELECT ISNULL(MAX(JobID), 0) FROM Jobs")) + 1000
             Dim computer As String = Tag & "-LIST"
             For i As Integer = 0 To 11
-                Sql("INSERT INTO Jobs (JobID, ComputerName, MachineType, OS, ProblemSubCatID, SID, CreateOn, Severity, Priority, StatusID) " &
+                SiteDb.Query("INSERT INTO Jobs (JobID, ComputerName, MachineType, OS, ProblemSubCatID, SID, CreateOn, Severity, Priority, StatusID) " &
                     "SELECT @p0, @p1, N'工作站', 'Windows XP', MIN(SubCatID), (SELECT MIN(SID) FROM SI), @p2, 3, 3, @p3 FROM ProblemSubCats",
                     first + i, computer, New Date(2020, 1, 1).AddDays(i), If(i < 3, -1, 1))
             Next
@@ -371,7 +350,7 @@ Namespace Web
             s.GetPage(Root & "JobLog.aspx?JobID=" & id)
 
             Follow(s, "新增解决方案")
-            Dim solution As String = CStr(Scalar("SELECT SubCatName FROM SolutionSubCats WHERE SubCatID = (SELECT MIN(SubCatID) FROM SolutionSubCats)"))
+            Dim solution As String = CStr(SiteDb.Scalar("SELECT SubCatName FROM SolutionSubCats WHERE SubCatID = (SELECT MIN(SubCatID) FROM SolutionSubCats)"))
             TickRow(s, "dgItems", solution)
             s.Click("cmdSave")
             Assert.IsTrue(Saved(s), s.Text("divError"))
@@ -404,7 +383,7 @@ Namespace Web
             s.Click("cmdSave")
             Assert.IsTrue(Saved(s), s.Text("divError"))
             s.GetPage(Root & List)
-            Dim catId As String = CStr(Scalar("SELECT CatID FROM " & CatEdit.Replace("Edit.aspx", "s") & " WHERE CatName = @p0", cat & "x"))
+            Dim catId As String = CStr(SiteDb.Scalar("SELECT CatID FROM " & CatEdit.Replace("Edit.aspx", "s") & " WHERE CatName = @p0", cat & "x"))
             SavePopup(s, CatEdit & "?CatID=" & catId, "txtName", cat)
             Assert.IsTrue(Saved(s), s.Text("divError"))
 
@@ -508,11 +487,11 @@ Namespace Web
                 {"SolutionCatEdit.aspx", "SELECT MIN(CatName) FROM SolutionCats", "解决方案种类名称已经存在。"},
                 {"SolutionSubCatEdit.aspx?CatID=1", "SELECT MIN(SubCatName) FROM SolutionSubCats", "解决方案名称已经存在。"},
                 {"statusedit.aspx", "SELECT MIN(Status) FROM JobStatuses", "状态名称已经存在。"}}
-            SavePopup(s, "SIEdit.aspx", "txtName", CStr(Scalar("SELECT MIN(SIName) FROM SI")), "txtContact", "c", "txtPhone", "1", "txtEmail", "c@example.com")
+            SavePopup(s, "SIEdit.aspx", "txtName", CStr(SiteDb.Scalar("SELECT MIN(SIName) FROM SI")), "txtContact", "c", "txtPhone", "1", "txtEmail", "c@example.com")
             Assert.AreEqual("服务供货商名称已经存在", s.Text("divError"))
             Assert.IsFalse(Saved(s))
             For i As Integer = 0 To cases.GetLength(0) - 1
-                SavePopup(s, cases(i, 0), "txtName", CStr(Scalar(cases(i, 1))))
+                SavePopup(s, cases(i, 0), "txtName", CStr(SiteDb.Scalar(cases(i, 1))))
                 Assert.AreEqual(cases(i, 2), s.Text("divError"), cases(i, 0))
                 Assert.IsFalse(Saved(s), cases(i, 0))
             Next
@@ -532,7 +511,7 @@ Namespace Web
             Assert.AreEqual("", Shown(s, "RequiredFieldValidator2"))
             SavePopup(s, "statusedit.aspx", "txtName", "")
             Assert.AreEqual("名称未输入", Shown(s, "rfvName"))
-            Assert.AreEqual(0, CInt(Scalar("SELECT COUNT(*) FROM SI WHERE SIName = @p0", Tag & "缺")))
+            Assert.AreEqual(0, CInt(SiteDb.Scalar("SELECT COUNT(*) FROM SI WHERE SIName = @p0", Tag & "缺")))
 
             Dim id As String = RaiseCall(s, "键盘失灵")
             SavePopup(s, "LogEdit.aspx?JobID=" & id, "txtDate", "昨天")
@@ -545,12 +524,12 @@ Namespace Web
             SavePopup(s, "SIEdit.aspx", "txtName", Tag & "用供", "txtContact", "c", "txtPhone", "1", "txtEmail", "c@example.com")
             SavePopup(s, "statusedit.aspx", "txtName", Tag & "用状")
             SavePopup(s, "ProblemCatEdit.aspx", "txtName", Tag & "用类")
-            SavePopup(s, "ProblemSubCatEdit.aspx?CatID=" & CStr(Scalar("SELECT CatID FROM ProblemCats WHERE CatName = @p0", Tag & "用类")), "txtName", Tag & "用题")
+            SavePopup(s, "ProblemSubCatEdit.aspx?CatID=" & CStr(SiteDb.Scalar("SELECT CatID FROM ProblemCats WHERE CatName = @p0", Tag & "用类")), "txtName", Tag & "用题")
             Try
                 InUseAreKept(s)
             Finally
                 ' These rows come first in the lists of every call being raised, so they go at once.
-                Sql("DELETE FROM Jobs WHERE ComputerName = @p0 AND SID IN (SELECT SID FROM SI WHERE SIName LIKE @p1)", ComputerName, Tag & "%")
+                SiteDb.Query("DELETE FROM Jobs WHERE ComputerName = @p0 AND SID IN (SELECT SID FROM SI WHERE SIName LIKE @p1)", ComputerName, Tag & "%")
                 RemoveTagged()
             End Try
         End Sub
@@ -631,7 +610,7 @@ Namespace Web
                 Assert.IsTrue(page.Html.Contains("id=""" & pages(i, 1) & """"), pages(i, 0))
                 shown.Add(page)
             Next
-            Sql("DELETE FROM Permissions WHERE RoleID IN (SELECT RoleID FROM Roles WHERE RoleName LIKE @p0)", Tag & "%")
+            SiteDb.Query("DELETE FROM Permissions WHERE RoleID IN (SELECT RoleID FROM Roles WHERE RoleName LIKE @p0)", Tag & "%")
             For i As Integer = 0 To pages.GetLength(0) - 1
                 shown(i).PostBack(pages(i, 1))
                 Assert.AreEqual(pages(i, 2), shown(i).Text("divError"), pages(i, 0))
@@ -640,7 +619,7 @@ Namespace Web
 
         <Test()> Public Sub AnExpiredAccountIsSentToTheExpiredPage()
             Dim s As WebSession = UserWith()
-            Sql("UPDATE Users SET Expired = 1 WHERE UserName LIKE @p0", Tag & "%")
+            SiteDb.Query("UPDATE Users SET Expired = 1 WHERE UserName LIKE @p0", Tag & "%")
             For Each list As String In {"si.aspx", "status.aspx", "Problems.aspx", "Solutions.aspx"}
                 s.GetPage(Root & list)
                 Assert.AreEqual(WebSession.BaseUrl & "expired.aspx", s.Url, list)

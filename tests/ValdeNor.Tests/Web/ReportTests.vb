@@ -25,23 +25,6 @@ Namespace Web
 
         ' ---- the database, as the site reaches it ----
 
-        Private Shared Function Dsn() As String
-            Dim config As New Xml.XmlDocument
-            config.Load(Path.Combine(TestContext.CurrentContext.TestDirectory, "..", "..", "..", "004_cam", "src", "web.config"))
-            Return config.SelectSingleNode("//appSettings/add[@key='dsn']").Attributes("value").Value
-        End Function
-
-        Private Shared Sub Sql(ByVal Statement As String, ByVal ParamArray Values() As Object)
-            Using con As New SqlConnection(Dsn())
-                con.Open()
-                Dim cmd As New SqlCommand(Statement, con)
-                For i As Integer = 0 To Values.Length - 1
-                    cmd.Parameters.AddWithValue("@p" & i, Values(i))
-                Next
-                cmd.ExecuteNonQuery()
-            End Using
-        End Sub
-
         <OneTimeSetUp()> Public Shared Sub MakeRows()
             Dim r As New Random
             T = Guid.NewGuid().ToString("N").Substring(0, 6).ToUpper
@@ -49,50 +32,50 @@ Namespace Web
             Pc1 = r.Next(600000, 699990) : Pc2 = Pc1 + 1 : Pc3 = Pc1 + 2
             Word = Pc1 : Draw = Pc1 + 1 : Paint = Pc1 + 2 : Game = Pc1 + 3 : Group = Pc1 : Screen = Pc1 : Job1 = Pc1 : Job2 = Pc2 : Job3 = Pc3
             Names = New String() {"RPT" & T & "-1", "RPT" & T & "-2", "RPT" & T & "-3"}
-            Sql("INSERT INTO Depts (DeptID, DeptName) VALUES (@p0, @p1)", Dept, "报表部" & T)
-            Sql("INSERT INTO Sites (SiteID, SiteName) VALUES (@p0, @p1)", Site, "报表地点" & T)
-            Sql("INSERT INTO SI (SID, SIName, Contact, Phone, Email) VALUES (@p0, @p1, 'c', '1', 'e')", SI, "保养商" & T)
+            SiteDb.Execute("INSERT INTO Depts (DeptID, DeptName) VALUES (@p0, @p1)", Dept, "报表部" & T)
+            SiteDb.Execute("INSERT INTO Sites (SiteID, SiteName) VALUES (@p0, @p1)", Site, "报表地点" & T)
+            SiteDb.Execute("INSERT INTO SI (SID, SIName, Contact, Phone, Email) VALUES (@p0, @p1, 'c', '1', 'e')", SI, "保养商" & T)
             ' 1 and 2: a workstation and a server in use, in the department and the site, one with a maintenance
             ' contract; 3: a spare workstation of the department without a site.
             Dim insert As String = "INSERT INTO Computers (ComputerID, TypeID, StatusID, DeptID, SiteID, ComputerName, Make, Model, OS, " &
                 "Memory, Language, MAVendor, MAExpiryDate, MANo, PONo, InvoiceNo) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, 'RptMake', @p6, @p7, " &
                 "'512 MB', 'English', @p8, @p9, @p10, @p11, @p12)"
-            Sql(insert, Pc1, 1, 2, Dept, Site, Names(0), "M" & T, "OS" & T, SI, New Date(2031, 1, 31), "MA" & T, "PO" & T, "INV" & T)
-            Sql(insert, Pc2, 2, 2, Dept, Site, Names(1), "M" & T, "OS" & T, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
-            Sql(insert, Pc3, 1, 3, Dept, DBNull.Value, Names(2), "M" & T, "OS" & T, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
-            Sql("INSERT INTO NIC (NICID, ComputerID, NICName) VALUES (@p0, @p0, @p1)", Pc1, "NIC" & T)
-            Sql("INSERT INTO ScanLog (LogID, LogTime, LogBy, ComputerName, Status) VALUES (@p0, @p1, 'test', @p2, 'Computer Scan')", Pc1, Now, Names(0))
+            SiteDb.Execute(insert, Pc1, 1, 2, Dept, Site, Names(0), "M" & T, "OS" & T, SI, New Date(2031, 1, 31), "MA" & T, "PO" & T, "INV" & T)
+            SiteDb.Execute(insert, Pc2, 2, 2, Dept, Site, Names(1), "M" & T, "OS" & T, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
+            SiteDb.Execute(insert, Pc3, 1, 3, Dept, DBNull.Value, Names(2), "M" & T, "OS" & T, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value, DBNull.Value)
+            SiteDb.Execute("INSERT INTO NIC (NICID, ComputerID, NICName) VALUES (@p0, @p0, @p1)", Pc1, "NIC" & T)
+            SiteDb.Execute("INSERT INTO ScanLog (LogID, LogTime, LogBy, ComputerName, Status) VALUES (@p0, @p1, 'test', @p2, 'Computer Scan')", Pc1, Now, Names(0))
             ' Word: approved, 1 licence (1 given to the department), on 1 and 2. The group: 5 licences (1 to the
             ' department); its Draw on 1 and 2, Paint on 1. Game: not approved, on 3.
-            Sql("INSERT INTO SoftwareGroups (GroupID, GroupName, Approved, CAL) VALUES (@p0, @p1, 1, 5)", Group, "RptGrp" & T)
+            SiteDb.Execute("INSERT INTO SoftwareGroups (GroupID, GroupName, Approved, CAL) VALUES (@p0, @p1, 1, 5)", Group, "RptGrp" & T)
             Dim soft As String = "INSERT INTO Software (SoftwareID, Description, Version, Approved, CAL, GroupID, ShowOnComputer) VALUES (@p0, @p1, '1.0', @p2, @p3, @p4, 1)"
-            Sql(soft, Word, "RptWord" & T, 1, 1, DBNull.Value)
-            Sql(soft, Draw, "RptDraw" & T, 0, 0, Group)
-            Sql(soft, Paint, "RptPaint" & T, 0, 0, Group)
-            Sql(soft, Game, "RptGame" & T, 0, 0, DBNull.Value)
+            SiteDb.Execute(soft, Word, "RptWord" & T, 1, 1, DBNull.Value)
+            SiteDb.Execute(soft, Draw, "RptDraw" & T, 0, 0, Group)
+            SiteDb.Execute(soft, Paint, "RptPaint" & T, 0, 0, Group)
+            SiteDb.Execute(soft, Game, "RptGame" & T, 0, 0, DBNull.Value)
             ' A blank title, as a scan that lists no programs records one (unless there is one already).
-            Sql("INSERT INTO Software (SoftwareID, Description, Approved, CAL, ShowOnComputer) SELECT @p0, '', 0, 0, 1 " &
+            SiteDb.Execute("INSERT INTO Software (SoftwareID, Description, Approved, CAL, ShowOnComputer) SELECT @p0, '', 0, 0, 1 " &
                 "WHERE NOT EXISTS (SELECT SoftwareID FROM Software WHERE Description = '')", Game + 1)
             For Each pair As Integer() In New Integer()() {New Integer() {Pc1, Word}, New Integer() {Pc2, Word}, New Integer() {Pc1, Draw},
                                                          New Integer() {Pc2, Draw}, New Integer() {Pc1, Paint}, New Integer() {Pc3, Game}}
-                Sql("INSERT INTO ComputerSoftware (ComputerID, SoftwareID) VALUES (@p0, @p1)", pair(0), pair(1))
+                SiteDb.Execute("INSERT INTO ComputerSoftware (ComputerID, SoftwareID) VALUES (@p0, @p1)", pair(0), pair(1))
             Next
-            Sql("INSERT INTO DeptCAL (DeptID, SoftwareID, CAL) VALUES (@p0, @p1, 1)", Dept, Word)
-            Sql("INSERT INTO DeptSoftwareGroupCal (DeptID, GroupID, CAL) VALUES (@p0, @p1, 1)", Dept, Group)
+            SiteDb.Execute("INSERT INTO DeptCAL (DeptID, SoftwareID, CAL) VALUES (@p0, @p1, 1)", Dept, Word)
+            SiteDb.Execute("INSERT INTO DeptSoftwareGroupCal (DeptID, GroupID, CAL) VALUES (@p0, @p1, 1)", Dept, Group)
             ' A screen (brand 1 联想, category 1 液晶显示器) on 1 (with maintenance) and on 2.
-            Sql("INSERT INTO Peripherals (PeripheralID, BrandID, CatID, Description) VALUES (@p0, 1, 1, @p1)", Screen, "RptScreen" & T)
-            Sql("INSERT INTO ComputerPeripherals (ComputerPeripheralID, ComputerID, PeripheralID, SerialNo, MAVendor, MAExpiryDate, MANo) " &
+            SiteDb.Execute("INSERT INTO Peripherals (PeripheralID, BrandID, CatID, Description) VALUES (@p0, 1, 1, @p1)", Screen, "RptScreen" & T)
+            SiteDb.Execute("INSERT INTO ComputerPeripherals (ComputerPeripheralID, ComputerID, PeripheralID, SerialNo, MAVendor, MAExpiryDate, MANo) " &
                 "VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6)", Pc1, Pc1, Screen, "PS1" & T, SI, New Date(2029, 6, 30), "MB" & T)
-            Sql("INSERT INTO ComputerPeripherals (ComputerPeripheralID, ComputerID, PeripheralID, SerialNo) VALUES (@p0, @p1, @p2, @p3)",
+            SiteDb.Execute("INSERT INTO ComputerPeripherals (ComputerPeripheralID, ComputerID, PeripheralID, SerialNo) VALUES (@p0, @p1, @p2, @p3)",
                 Pc2, Pc2, Screen, "PS2" & T)
             ' Jobs of this month with the supplier: on 1 a new one and a finished one (solved by solution 6), on 2 a
             ' finished one without a solution.
             Dim job As String = "INSERT INTO Jobs (JobID, ComputerName, MachineType, OS, ProblemSubCatID, SID, CreateOn, Severity, Priority, StatusID) " &
                 "VALUES (@p0, @p1, '工作站', 'OS', 1, @p2, @p3, 1, 1, @p4)"
-            Sql(job, Job1, Names(0), SI, Now, 1)
-            Sql(job, Job2, Names(0), SI, Now, -1)
-            Sql(job, Job3, Names(1), SI, Now, -1)
-            Sql("INSERT INTO JobSolutions (JobID, SubCatID) VALUES (@p0, 6)", Job2)
+            SiteDb.Execute(job, Job1, Names(0), SI, Now, 1)
+            SiteDb.Execute(job, Job2, Names(0), SI, Now, -1)
+            SiteDb.Execute(job, Job3, Names(1), SI, Now, -1)
+            SiteDb.Execute("INSERT INTO JobSolutions (JobID, SubCatID) VALUES (@p0, 6)", Job2)
         End Sub
 
         <OneTimeTearDown()> Public Shared Sub RemoveRows()
@@ -106,7 +89,7 @@ Namespace Web
                 "DELETE FROM SI WHERE SID = @p3", "DELETE FROM Sites WHERE SiteID = @p3", "DELETE FROM Depts WHERE DeptID = @p3"}
             For Each st As String In steps
                 Try
-                    Sql(st, Pc1, Pc2, Pc3, Dept, Game, Game + 1)
+                    SiteDb.Execute(st, Pc1, Pc2, Pc3, Dept, Game, Game + 1)
                 Catch ex As SqlException
                     TestContext.Progress.WriteLine("clean-up: " & ex.Message)
                 End Try

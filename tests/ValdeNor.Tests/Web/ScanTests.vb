@@ -21,7 +21,6 @@ Namespace Web
     Public Class ScanTests
         Private Const UNINSTALL As String = "Software\Microsoft\Windows\CurrentVersion\Uninstall"
         Private Const TRIAL_SEATS As Integer = 10
-        Private Const DSN As String = "Data Source=localhost;Initial Catalog=ValdeNor;User ID=cam;Password=cam"
         ' Names of the rows a test makes: unique to the test run.
         Private Tag As String
 
@@ -36,59 +35,35 @@ Namespace Web
 
         <TearDown()> Public Sub RemoveRows()
             RemoveComputer(Environment.MachineName)
-            Execute("DELETE FROM Computers WHERE ComputerName LIKE @p0", Tag & "%")
-            Execute("DELETE FROM ScanLog WHERE ComputerName LIKE @p0", Tag & "%")
-            Execute("DELETE FROM ComputerSoftware WHERE SoftwareID IN (SELECT SoftwareID FROM Software WHERE Description LIKE @p0)", Tag & "%")
-            Execute("DELETE FROM Software WHERE Description LIKE @p0", Tag & "%")
-            Execute("DELETE FROM Peripherals WHERE Description LIKE @p0", Tag & "%")
-            Execute("DELETE FROM Brands WHERE Brand LIKE @p0", Tag & "%")
-            Execute("DELETE FROM Cats WHERE Category LIKE @p0", Tag & "%")
+            SiteDb.Execute("DELETE FROM Computers WHERE ComputerName LIKE @p0", Tag & "%")
+            SiteDb.Execute("DELETE FROM ScanLog WHERE ComputerName LIKE @p0", Tag & "%")
+            SiteDb.Execute("DELETE FROM ComputerSoftware WHERE SoftwareID IN (SELECT SoftwareID FROM Software WHERE Description LIKE @p0)", Tag & "%")
+            SiteDb.Execute("DELETE FROM Software WHERE Description LIKE @p0", Tag & "%")
+            SiteDb.Execute("DELETE FROM Peripherals WHERE Description LIKE @p0", Tag & "%")
+            SiteDb.Execute("DELETE FROM Brands WHERE Brand LIKE @p0", Tag & "%")
+            SiteDb.Execute("DELETE FROM Cats WHERE Category LIKE @p0", Tag & "%")
         End Sub
-
-        ' ---- the database, as the site reaches it (web.config's dsn) ----
-
-        Public Shared Function Command(ByVal con As SqlConnection, ByVal Sql As String, ByVal Args() As Object) As SqlCommand
-            Command = New SqlCommand(Sql, con)
-            For i As Integer = 0 To Args.Length - 1
-                Command.Parameters.AddWithValue("@p" & i, Args(i))
-            Next
-        End Function
-
-        Public Shared Function Query(ByVal Sql As String, ByVal ParamArray Args() As Object) As DataTable
-            Query = New DataTable
-            Using con As New SqlConnection(DSN)
-                Dim da As New SqlDataAdapter(Command(con, Sql, Args))
-                da.Fill(Query)
-            End Using
-        End Function
-
-        Public Shared Function Execute(ByVal Sql As String, ByVal ParamArray Args() As Object) As Integer
-            Using con As New SqlConnection(DSN)
-                con.Open()
-                Return Command(con, Sql, Args).ExecuteNonQuery()
-            End Using
-        End Function
 
         ''' <summary>A computer and its scan log; its CPUs, drives, NICs, disks and software go with it.</summary>
         Public Shared Sub RemoveComputer(ByVal Name As String)
-            Execute("DELETE FROM Computers WHERE ComputerName = @p0", Name)
-            Execute("DELETE FROM ScanLog WHERE ComputerName = @p0", Name)
+            SiteDb.Execute("DELETE FROM Computers WHERE ComputerName = @p0", Name)
+            SiteDb.Execute("DELETE FROM ScanLog WHERE ComputerName = @p0", Name)
         End Sub
 
         Public Shared Function ComputerID(ByVal Name As String) As Integer
-            Dim t As DataTable = Query("SELECT ComputerID FROM Computers WHERE ComputerName = @p0", Name)
+            Dim t As DataTable = SiteDb.Query("SELECT ComputerID FROM Computers WHERE ComputerName = @p0", Name)
             If t.Rows.Count = 0 Then Return 0
             Return CInt(t.Rows(0)(0))
         End Function
 
         Public Shared Function Count(ByVal Sql As String, ByVal ParamArray Args() As Object) As Integer
-            Return CInt(Query(Sql, Args).Rows(0)(0))
+            Return CInt(SiteDb.Query(Sql, Args).Rows(0)(0))
         End Function
 
         ''' <summary>Description: new value (or old value when removed) of the items of the computer's last scan.</summary>
         Public Shared Function LastScanItems(ByVal Name As String) As List(Of String)
             LastScanItems = New List(Of String)
-            Dim t As DataTable = Query("SELECT i.Description, i.OldValue, i.NewValue FROM ScanLogItems i INNER JOIN ScanLog l ON i.LogID = l.LogID " &
+            Dim t As DataTable = SiteDb.Query("SELECT i.Description, i.OldValue, i.NewValue FROM ScanLogItems i INNER JOIN ScanLog l ON i.LogID = l.LogID " &
                 "WHERE l.LogID = (SELECT MAX(LogID) FROM ScanLog WHERE ComputerName = @p0)", Name)
             For Each r As DataRow In t.Rows
                 LastScanItems.Add(CStr(r(0)) & ": " & If(CStr(r(2)) = "", CStr(r(1)), CStr(r(2))))
@@ -97,7 +72,7 @@ Namespace Web
 
         Public Shared Function SysLogSince(ByVal Since As Date) As String
             SysLogSince = ""
-            For Each r As DataRow In Query("SELECT Details FROM SysLog WHERE LogTime >= @p0", Since.AddSeconds(-1)).Rows
+            For Each r As DataRow In SiteDb.Query("SELECT Details FROM SysLog WHERE LogTime >= @p0", Since.AddSeconds(-1)).Rows
                 SysLogSince &= CStr(r(0)) & vbLf
             Next
         End Function
@@ -167,7 +142,7 @@ Namespace Web
             End If
             Assert.AreEqual(2, Count("SELECT COUNT(*) FROM ComputerSoftware cs INNER JOIN Software s ON cs.SoftwareID = s.SoftwareID " &
                                      "WHERE cs.ComputerID = @p0 AND s.Description LIKE @p1", id, Tag & "%"))
-            Assert.AreEqual("Computer Scan", CStr(Query("SELECT Status FROM ScanLog WHERE ComputerName = @p0", name).Rows(0)(0)).Trim,
+            Assert.AreEqual("Computer Scan", CStr(SiteDb.Query("SELECT Status FROM ScanLog WHERE ComputerName = @p0", name).Rows(0)(0)).Trim,
                             "the status the computer pages look for")
 
             ' On the site: the computer's page lists what the scan found.
@@ -198,7 +173,7 @@ Namespace Web
 
         <Test()> Public Sub AnAddressOutsideTheIPFilterIsRefusedAndNothingSaved()
             ' The ranges that take this machine's 127.0.0.1 are set aside for the post; a range of 10.x.x.x stays.
-            Dim ranges As DataTable = Query("SELECT * FROM IPRanges")
+            Dim ranges As DataTable = SiteDb.Query("SELECT * FROM IPRanges")
             Dim local() As Byte = {127, 0, 0, 1}
             Dim admitting As New List(Of DataRow)
             For Each r As DataRow In ranges.Rows
@@ -212,15 +187,15 @@ Namespace Web
             Dim since As Date = Date.Now
             Try
                 For Each r As DataRow In admitting
-                    Execute("DELETE FROM IPRanges WHERE IP1 = @p0 AND IP2 = @p1 AND IP3 = @p2 AND IP4 = @p3", r("IP1"), r("IP2"), r("IP3"), r("IP4"))
+                    SiteDb.Execute("DELETE FROM IPRanges WHERE IP1 = @p0 AND IP2 = @p1 AND IP3 = @p2 AND IP4 = @p3", r("IP1"), r("IP2"), r("IP3"), r("IP4"))
                 Next
-                If added Then Execute("INSERT INTO IPRanges (IP1, IP2, IP3, IP4, Mask1, Mask2, Mask3, Mask4) VALUES (10, 0, 0, 0, 255, 0, 0, 0)")
+                If added Then SiteDb.Execute("INSERT INTO IPRanges (IP1, IP2, IP3, IP4, Mask1, Mask2, Mask3, Mask4) VALUES (10, 0, 0, 0, 255, 0, 0, 0)")
                 Dim page As WebSession = PostScan(Tag & "-A")
                 Assert.AreEqual(Tag & "-A", page.Text("lblComputerName"), "the page still shows what was posted")
             Finally
-                If added Then Execute("DELETE FROM IPRanges WHERE IP1 = 10 AND IP2 = 0 AND IP3 = 0 AND IP4 = 0")
+                If added Then SiteDb.Execute("DELETE FROM IPRanges WHERE IP1 = 10 AND IP2 = 0 AND IP3 = 0 AND IP4 = 0")
                 For Each r As DataRow In admitting
-                    Execute("INSERT INTO IPRanges (IP1, IP2, IP3, IP4, Mask1, Mask2, Mask3, Mask4) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
+                    SiteDb.Execute("INSERT INTO IPRanges (IP1, IP2, IP3, IP4, Mask1, Mask2, Mask3, Mask4) VALUES (@p0, @p1, @p2, @p3, @p4, @p5, @p6, @p7)",
                             r("IP1"), r("IP2"), r("IP3"), r("IP4"), r("Mask1"), r("Mask2"), r("Mask3"), r("Mask4"))
                 Next
             End Try
@@ -235,16 +210,16 @@ Namespace Web
             Dim since As Date = Date.Now
             Try
                 For i As Integer = before + 2 To TRIAL_SEATS
-                    Execute("INSERT INTO Computers (ComputerID, ComputerName, TypeID, StatusID) " &
+                    SiteDb.Execute("INSERT INTO Computers (ComputerID, ComputerName, TypeID, StatusID) " &
                             "SELECT ISNULL(MAX(ComputerID), 0) + 1, @p0, 1, 1 FROM Computers", Tag & "-F" & i)
                 Next
                 PostScan(Tag & "-A")
                 PostScan(Tag & "-B", "Memory", "4096 MB")
                 Assert.AreEqual(0, ComputerID(Tag & "-A"), "the new computer is refused")
-                Assert.AreEqual("4096 MB", Query("SELECT Memory FROM Computers WHERE ComputerName = @p0", Tag & "-B").Rows(0)(0), "a known one is still scanned")
+                Assert.AreEqual("4096 MB", SiteDb.Query("SELECT Memory FROM Computers WHERE ComputerName = @p0", Tag & "-B").Rows(0)(0), "a known one is still scanned")
             Finally
                 ' The seats are given back at once: the other tests share them.
-                Execute("DELETE FROM Computers WHERE ComputerName LIKE @p0", Tag & "%")
+                SiteDb.Execute("DELETE FROM Computers WHERE ComputerName LIKE @p0", Tag & "%")
             End Try
             Dim log As String = SysLogSince(since)
             StringAssert.Contains("计算机数量 (" & (TRIAL_SEATS + 1) & ") 超过已购买用戶证 (" & TRIAL_SEATS & ") 数量", log)
@@ -267,9 +242,9 @@ Namespace Web
                 CollectionAssert.Contains(items, expected)
             Next
             CollectionAssert.DoesNotContain(items, "新增网络卡: eth0 (02-00-00-00-00-01)", "a NIC is known by its MAC")
-            Assert.AreEqual("CPU B", CStr(Query("SELECT Description FROM CPUs WHERE ComputerID = @p0", id).Rows(0)(0)))
+            Assert.AreEqual("CPU B", CStr(SiteDb.Query("SELECT Description FROM CPUs WHERE ComputerID = @p0", id).Rows(0)(0)))
             Assert.AreEqual(1, Count("SELECT COUNT(*) FROM NIC WHERE ComputerID = @p0", id))
-            Assert.AreEqual("150 MB", CStr(Query("SELECT TotalSpace FROM Drives WHERE ComputerID = @p0 AND Drive = 'C'", id).Rows(0)(0)))
+            Assert.AreEqual("150 MB", CStr(SiteDb.Query("SELECT TotalSpace FROM Drives WHERE ComputerID = @p0 AND Drive = 'C'", id).Rows(0)(0)))
             Assert.AreEqual("4096 MB", page.Text("lblMemory"))
         End Sub
 
@@ -282,7 +257,7 @@ Namespace Web
             Upload(web, "txtFile", name & ".txt", file, "cmdImport")
             Assert.AreEqual("计算机 '" & name & "' 扫瞄纪录导入成功.", web.Text("lblErrorMsg"))
 
-            Dim row As DataRow = Query("SELECT * FROM Computers WHERE ComputerName = @p0", name).Rows(0)
+            Dim row As DataRow = SiteDb.Query("SELECT * FROM Computers WHERE ComputerName = @p0", name).Rows(0)
             Dim id As Integer = CInt(row("ComputerID"))
             Assert.AreEqual(2, CInt(row("TypeID")))
             Assert.AreEqual(Tag & "-SN", row("SerialNo"))
@@ -290,13 +265,13 @@ Namespace Web
             Assert.AreEqual("A-77", row("AssetNo"))
             Assert.AreEqual(New Date(2004, 5, 6), row("BIOSDate"))
             Assert.AreEqual(2, Count("SELECT COUNT(*) FROM CPUs WHERE ComputerID = @p0", id))
-            Assert.AreEqual("Intel PRO/100", CStr(Query("SELECT NICName FROM NIC WHERE ComputerID = @p0", id).Rows(0)(0)))
-            Assert.AreEqual("40 GB", CStr(Query("SELECT TotalSpace FROM Drives WHERE ComputerID = @p0 AND Drive = 'C'", id).Rows(0)(0)))
-            Assert.AreEqual(Tag & " Office", CStr(Query("SELECT s.Description FROM ComputerSoftware cs INNER JOIN Software s " &
+            Assert.AreEqual("Intel PRO/100", CStr(SiteDb.Query("SELECT NICName FROM NIC WHERE ComputerID = @p0", id).Rows(0)(0)))
+            Assert.AreEqual("40 GB", CStr(SiteDb.Query("SELECT TotalSpace FROM Drives WHERE ComputerID = @p0 AND Drive = 'C'", id).Rows(0)(0)))
+            Assert.AreEqual(Tag & " Office", CStr(SiteDb.Query("SELECT s.Description FROM ComputerSoftware cs INNER JOIN Software s " &
                                                          "ON cs.SoftwareID = s.SoftwareID WHERE cs.ComputerID = @p0", id).Rows(0)(0)))
-            Assert.AreEqual("P-1", CStr(Query("SELECT cp.SerialNo FROM ComputerPeripherals cp INNER JOIN Peripherals p ON cp.PeripheralID = p.PeripheralID " &
+            Assert.AreEqual("P-1", CStr(SiteDb.Query("SELECT cp.SerialNo FROM ComputerPeripherals cp INNER JOIN Peripherals p ON cp.PeripheralID = p.PeripheralID " &
                                               "WHERE cp.ComputerID = @p0 AND p.Description = @p1", id, Tag & " Printer").Rows(0)(0)))
-            Assert.AreEqual("导入计算机纪录", CStr(Query("SELECT Status FROM ScanLog WHERE ComputerName = @p0", name).Rows(0)(0)).Trim)
+            Assert.AreEqual("导入计算机纪录", CStr(SiteDb.Query("SELECT Status FROM ScanLog WHERE ComputerName = @p0", name).Rows(0)(0)).Trim)
             CollectionAssert.Contains(LastScanItems(name), "发现新计算机: " & name)
         End Sub
 
@@ -362,7 +337,7 @@ Namespace Web
             web.Click("cmdProcess")
             Assert.AreEqual("计算机纪录 '" & name & "' 修改成功", web.Text("lblErrorMsg"))
             Assert.AreEqual(0, ComputerID(name & "-" & Tag & "-SN2"))
-            Dim row As DataRow = Query("SELECT * FROM Computers WHERE ComputerID = @p0", original).Rows(0)
+            Dim row As DataRow = SiteDb.Query("SELECT * FROM Computers WHERE ComputerID = @p0", original).Rows(0)
             Assert.AreEqual(name, row("ComputerName"))
             Assert.AreEqual("2048 MB", row("Memory"))
         End Sub

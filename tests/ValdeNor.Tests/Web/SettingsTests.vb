@@ -8,8 +8,6 @@ Namespace Web
     ''' </summary>
     <TestFixture()> _
     Public Class SettingsTests
-        ''' <summary>The site's own connection (004_cam/src/web.config, appSettings dsn).</summary>
-        Private Const SiteDsn As String = "Data Source=localhost;Initial Catalog=ValdeNor;User ID=cam;Password=cam"
 
         Private Shared Sub SaveMail(ByVal s As WebSession, ByVal Rcpt As String, ByVal IpAlert As String)
             s.GetPage("config/Config.aspx")
@@ -166,7 +164,7 @@ Namespace Web
         <Test()> Public Sub ClearingTheSystemLogRemovesOnlyOldEntries()
             Dim old As String = Unique("secc-old-")
             ' An entry from two years ago, which no page can write.
-            Using con As New SqlConnection(SiteDsn)
+            Using con As New SqlConnection(SiteDb.Dsn)
                 con.Open()
                 Dim cmd As New SqlCommand("INSERT INTO SysLog (LogID, LogDate, LogTime, UserName, CatID, Details) " &
                     "SELECT MAX(LogID) + 1, @d, @d, 'test', 4, @t FROM SysLog", con)
