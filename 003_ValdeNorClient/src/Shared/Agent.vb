@@ -28,13 +28,13 @@ Namespace [Shared]
         End Property
 
         ''' <summary>
-        ''' ConfigPath is init.config; it is read only for server settings the registry lacks, and
-        ''' it need not exist.
+        ''' ConfigPath is the caller's init.config, which it has already imported into the registry
+        ''' (InitReg); the scan reads the registry only, so the file need not exist.
         ''' </summary>
         Public Sub ScanNow(ByVal ConfigPath As String)
             mErrorMessage = ""
             Try
-                Dim sUrl As String = TargetUrl(ConfigPath)
+                Dim sUrl As String = TargetUrl()
                 If sUrl = "" Then
                     mErrorMessage = "No server is set for the scan."
                     Exit Sub
@@ -59,25 +59,12 @@ Namespace [Shared]
             End Try
         End Sub
 
-        Private Function TargetUrl(ByVal ConfigPath As String) As String
+        Private Function TargetUrl() As String
             Dim sServer As String = Util.GetRegValue(Config.Server).Trim
             Dim sPort As String = Util.GetRegValue(Config.ServerPort).Trim
             Dim sApp As String = Util.GetRegValue(Config.AppName).Trim
             Dim sType As String = Util.GetRegValue(Config.ServerType).Trim
 
-            If sServer = "" AndAlso File.Exists(ConfigPath) Then
-                For Each line As String In File.ReadAllLines(ConfigPath)
-                    Dim parts() As String = line.Split("="c)
-                    If parts.Length > 1 AndAlso Not line.StartsWith("#") Then
-                        Select Case parts(0).Trim.ToUpper
-                            Case "SERVER" : sServer = parts(1).Trim
-                            Case "PORT" : sPort = parts(1).Trim
-                            Case "APPNAME" : sApp = parts(1).Trim
-                            Case "SERVERTYPE" : sType = parts(1).Trim
-                        End Select
-                    End If
-                Next
-            End If
             If sServer = "" Then Return ""
 
             Dim sUrl As String = "http://" & sServer
