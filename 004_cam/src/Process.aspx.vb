@@ -74,10 +74,10 @@ Public Class Process
     Private PartitionDrive() As String
 
     '-- Softwares --
-    Private App() As String
+    Private App() As String = {}
     Private AppVersion() As String
     Private AppApproved() As Boolean
-    Private AppID() As String
+    Private AppID() As String = {}
 
     Private objHelp As Helper
     Private SysLog As SysLogWriter
@@ -372,7 +372,7 @@ Public Class Process
             Dim SQL As String
             Dim ds As DataSet
 
-            SQL = "SELECT * FROM Computers WHERE SerialNo = '" & SerialNo.Trim.Replace("'", "''") & "'"
+            SQL = "SELECT * FROM Computers WHERE SerialNo = '" & SerialNo.Trim.Replace("'", "''") & "' AND ComputerID <> " & ComputerID
             ds = objHelp.GetDataSet(SQL)
             If ds.Tables(0).Rows.Count > 0 Then
                 Return (ds.Tables(0).Rows(0))
@@ -566,7 +566,7 @@ Public Class Process
             FreeSpace(0) = Request.Form("FreeSpace")
         End If
 
-        If InStr(Request.Form("App"), " ,") >= 0 Then
+        If InStr(Request.Form("App"), " ,") > 0 Then
             App = Split(Request.Form("App"), " ,")
             AppVersion = Split(Request.Form("AppVersion"), " ,")
             ReDim AppID(App.GetUpperBound(0))

@@ -1,8 +1,9 @@
 ' A stand-in for SQL Server for this project's own code: what it keeps in PostgreSQL. Every
-' database is made from the template tsql_template (ICU "und" ordering, citext, the tinyint and
-' bit types, string +, the SQL Server catalog views and the procedures the wizard calls); "master"
-' is one such database. It also caches, per database, what result metadata needs: the column
-' names as the DDL wrote them, which columns are tinyint or bit, and which are datetime.
+' database is made from the template tsql_template (ICU "und" ordering, citext, the tinyint, bit
+' and datetime types, the last refusing what falls outside SQL Server's range, string +, the SQL
+' Server catalog views and the procedures the wizard calls); "master" is one such database. It
+' also caches, per database, what result metadata needs: the column names as the DDL wrote them,
+' which columns are tinyint or bit, and which are datetime.
 Imports Npgsql
 
 Public Class DbSchema
@@ -23,6 +24,7 @@ Public Module Catalog
 CREATE EXTENSION citext;
 CREATE DOMAIN tinyint AS smallint CHECK (VALUE BETWEEN 0 AND 255);
 CREATE DOMAIN tsql_bit AS smallint CHECK (VALUE IN (0, 1));
+CREATE DOMAIN tsql_datetime AS timestamp(3) CHECK (VALUE BETWEEN '1753-01-01' AND '9999-12-31 23:59:59.997');
 CREATE FUNCTION tsql_textcat(text, text) RETURNS text IMMUTABLE LANGUAGE sql AS 'SELECT $1 || $2';
 CREATE OPERATOR + (LEFTARG = text, RIGHTARG = text, FUNCTION = tsql_textcat);
 CREATE TABLE tsql_names (lname text PRIMARY KEY, name text NOT NULL);
@@ -168,7 +170,7 @@ GRANT SELECT ON sysdatabases, sysobjects, syscolumns TO PUBLIC;
                             s.Tables.Add(oid)
                             Dim ty As String = r.GetString(3)
                             If ty = "tinyint" OrElse ty = "tsql_bit" Then s.Domains((CLng(oid) << 16) Or CLng(r.GetInt16(1))) = ty
-                            If ty.StartsWith("timestamp") Then s.ColTypes(r.GetString(4) & "." & r.GetString(2)) = "d"c
+                            If ty.StartsWith("timestamp") OrElse ty = "tsql_datetime" Then s.ColTypes(r.GetString(4) & "." & r.GetString(2)) = "d"c
                             If ty.StartsWith("int") OrElse ty.StartsWith("float") OrElse ty = "numeric" OrElse ty = "tinyint" OrElse ty = "tsql_bit" Then s.ColTypes(r.GetString(4) & "." & r.GetString(2)) = "n"c
                         End While
                     End Using

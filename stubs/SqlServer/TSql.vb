@@ -306,7 +306,7 @@ Public Module TSql
                     t(a + 1) = W("citext")
                 Case "nchar", "char" : t(a + 1) = W("char")
                 Case "bit" : t(a + 1) = W("tsql_bit")
-                Case "datetime", "smalldatetime" : t(a + 1) = W("timestamp(3)")
+                Case "datetime", "smalldatetime" : t(a + 1) = W("tsql_datetime")
                 Case "float" : t(a + 1) = W("float8")
                 Case Else : t(a + 1) = W(ty.Text)
             End Select

@@ -396,6 +396,9 @@ Class Session
                     If t(1).IsW("TABLE") AndAlso t(0).IsW("CREATE") AndAlso names.Count > 0 Then Catalog.RecordNames(pgDb, names) Else Catalog.Forget(pgDb)
                 End If
             End If
+        Catch ex As PostgresException When ex.DataTypeName = "tsql_datetime"
+            w.Error(242, "The conversion of a varchar data type to a datetime data type resulted in an out-of-range value.")
+            w.Done(More Or 2, 0)
         Catch ex As PostgresException
             w.Error(ErrorNumber(ex.SqlState), ex.MessageText)
             w.Done(More Or 2, 0)

@@ -198,6 +198,13 @@ Public Class Computers
         lblSystem.Text = ""
         lblUserName.Text = ""
         lblVendor.Text = ""
+        lblOwner.Text = ""
+        lblMAStart.Text = ""
+        lblMAExpiry.Text = ""
+        lblMANo.Text = ""
+        lblMAVendor.Text = ""
+        lblPONo.Text = ""
+        lblRemark.Text = ""
     End Sub
 
     Private Sub BindComputer()

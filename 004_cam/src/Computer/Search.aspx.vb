@@ -665,10 +665,11 @@ Namespace Computer
                             DateBetweenStart = Convert.ToDateTime("2000-01-01")
                             DateBetweenEnd = System.DateTime.Today.AddDays(-31)
                     End Select
-                    strWhere &= "(ComputerName NOT IN ("
+                    strWhere &= "(ComputerName IN ("
                     strWhere &= "SELECT ComputerName FROM ScanLog "
-                    strWhere &= "WHERE Status = 'Computer Scan' AND "
-                    strWhere &= "LogTime >= '" & DateBetweenStart.ToString("yyyy-MM-dd") & "'"
+                    strWhere &= "WHERE Status = 'Computer Scan' "
+                    strWhere &= "GROUP BY ComputerName HAVING MAX(LogTime) BETWEEN "
+                    strWhere &= "'" & DateBetweenStart.ToString("yyyy-MM-dd") & "' AND '" & DateBetweenEnd.ToString("yyyy-MM-dd 23:59:59") & "'"
                     strWhere &= ")) "
                 End If
             End If

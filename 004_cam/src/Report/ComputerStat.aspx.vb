@@ -339,10 +339,11 @@ Public Class ComputerStat
                         ToDate = Date.Today.AddDays(-31)
                 End Select
 
-                strFilter &= "(ComputerName NOT IN ("
+                strFilter &= "(ComputerName IN ("
                 strFilter &= "SELECT ComputerName FROM ScanLog "
-                strFilter &= "WHERE Status = 'Computer Scan' AND "
-                strFilter &= "LogTime >= '" & FromDate.ToString("yyyy-MM-dd") & "'"
+                strFilter &= "WHERE Status = 'Computer Scan' "
+                strFilter &= "GROUP BY ComputerName HAVING MAX(LogTime) BETWEEN "
+                strFilter &= "'" & FromDate.ToString("yyyy-MM-dd") & "' AND '" & ToDate.ToString("yyyy-MM-dd 23:59:59") & "'"
                 strFilter &= ")) "
             End If
         End If

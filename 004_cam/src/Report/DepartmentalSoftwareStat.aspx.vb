@@ -324,6 +324,7 @@ Public Class DepartmentalSoftwareStat
             ColInstalledTotal(ColInstalledTotal.GetUpperBound(0)) += _DeptInstalled
             ColFree(ColFree.GetUpperBound(0)) += _available
         End If
+        BindResultFooter(ColTotal, ColInstalledTotal)
     End Sub
 
     ''' <summary>

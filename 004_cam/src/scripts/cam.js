@@ -157,8 +157,11 @@ function catPopupDone(boxId) {
   popupDone();
 }
 
-// Asks before (de)authorising the ticked rows of the grid.
-function checkAuthorize() { return checkDelete('dgItems', '修改授权'); }
+// Asks before (de)authorising the ticked rows of the software lists' grid (dgItems); on the computer pages
+// (grid dgSoftware) a ticked row is enough.
+function checkAuthorize() {
+  return document.getElementById('dgItems') ? checkDelete('dgItems', '修改授权') : checkSelect('dgSoftware');
+}
 
 // Refuses showing or hiding software on the computer records when no row is ticked.
 function checkShowOnComputer() { return checkSelect('dgItems'); }
@@ -329,9 +332,6 @@ function compRefresh() { location.href = 'computers.aspx?ComputerID=' + compID()
 function compEditPeripheral(id) { openPopup('../ComputerPeripheral.aspx?ComputerPeripheralID=' + id + '&ComputerID=' + compID(), 520, 480); }
 function compAddPeripheralTo() { openPopup('../ComputerPeripheral.aspx?ComputerID=' + compID(), 520, 480); }
 function compSoftware(id) { openPopup('../Software/Edit.aspx?SoftwareID=' + id, 520, 420); }
-
-// Authorise or forbid the ticked software.
-function checkAuthorize() { return checkSelect('dgSoftware'); }
 
 // read.aspx: move the ticked peripherals to the computer chosen.
 function moveAcc() {

@@ -285,6 +285,31 @@ Namespace Web
             Assert.AreEqual("10.1.2.310.1.2.4", s.Text("lblIP"))
         End Sub
 
+        <Test()> Public Sub TheComputersPageReloadedAfterAnEditNoLongerShowsTheFieldsTheEditCleared()
+            Dim boxes As String() = {"txtOwner", "txtMAExpiry", "txtMANo", "txtRemark"}
+            s.GetPage("Computer/edit.aspx")
+            s.SetField("txtComputerName", prefix & "A")
+            For Each box As String In boxes
+                s.SetField(box, If(box = "txtMAExpiry", "2031-01-31", "x" & box))
+            Next
+            Save()
+            Dim id As String = IdOf(prefix & "A")
+            Dim page As WebSession = WebSession.LogIn()
+            page.GetPage("Computer/computers.aspx?ComputerID=" & id)
+            Assert.AreEqual("xtxtMANo", page.Text("lblMANo"))
+            s.GetPage("Computer/edit.aspx?ComputerID=" & id)
+            For Each box As String In boxes
+                s.SetField(box, "")
+            Next
+            Save()
+            ' The edit popup reloads its opener as popupDone does: chkReload ticked, the form posted.
+            page.Check("chkReload", True)
+            page.PostBack("")
+            For Each label As String In New String() {"lblOwner", "lblMAExpiry", "lblMANo", "lblRemark"}
+                Assert.AreEqual("", page.Text(label), label)
+            Next
+        End Sub
+
         <Test()> Public Sub ANameInUseIsRefused()
             AddComputer(prefix & "A")
             Dim b As String = AddComputer(prefix & "B")

@@ -53,7 +53,7 @@ Namespace Web
             SiteDb.Execute(soft, Draw, "RptDraw" & T, 0, 0, Group)
             SiteDb.Execute(soft, Paint, "RptPaint" & T, 0, 0, Group)
             SiteDb.Execute(soft, Game, "RptGame" & T, 0, 0, DBNull.Value)
-            ' A blank title, as a scan that lists no programs records one (unless there is one already).
+            ' A blank title, which the software list may hold (unless there is one already).
             SiteDb.Execute("INSERT INTO Software (SoftwareID, Description, Approved, CAL, ShowOnComputer) SELECT @p0, '', 0, 0, 1 " &
                 "WHERE NOT EXISTS (SELECT SoftwareID FROM Software WHERE Description = '')", Game + 1)
             For Each pair As Integer() In New Integer()() {New Integer() {Pc1, Word}, New Integer() {Pc2, Word}, New Integer() {Pc1, Draw},
@@ -218,6 +218,17 @@ Namespace Web
             StringAssert.Contains("must different", s.Text("lblErrorMsg"))
         End Sub
 
+        <Test()> Public Sub ComputerStatsLastScanFilterCountsTheComputersLastScannedThenAndLinksToAsMany()
+            Open("lnkComputerStat")
+            Pick("cboDepts", "报表部" & T)
+            Pick("cboLastScan", 1)
+            Dim row As String = "报表部" & T
+            Assert.AreEqual("1", Count("tblResult", row, "总数"), "scanned within 7 days")
+            CollectionAssert.AreEqual(New String() {Names(0)}, Listed(ComputerList & Query(Href("tblResult", row, "总数"))))
+            Pick("cboLastScan", 4)
+            Assert.IsNull(RowOf("tblResult", row), "none last scanned over 30 days ago")
+        End Sub
+
         <Test()> Public Sub ComputerListFiltersByDepartmentTypeAndLastScan()
             Open("lnkComputerList")
             Pick("cboDepts", "报表部" & T)
@@ -256,13 +267,18 @@ Namespace Web
             Assert.AreEqual("1", Count("tblResult", "RptWord" & T, col))
         End Sub
 
+        ''' <summary>DepartmentalSoftwareStat: the place of the fixture's department in the header; its cells in a
+        ''' row are 3k-2 to 3k (allocated, installed, free).</summary>
+        Private Function DeptGroup() As Integer
+            Dim header As HtmlNodeCollection = s.Doc.DocumentNode.SelectNodes("//table[@id='tblResult']/tr[1]/td")
+            For i As Integer = 1 To header.Count - 1
+                If HttpUtility.HtmlDecode(header(i).InnerText) = "报表部" & T Then DeptGroup = i
+            Next
+        End Function
+
         <Test()> Public Sub DepartmentalSoftwareStatShowsLicencesAllocatedInstalledAndFree()
             Open("Hyperlink2")
-            Dim header As HtmlNodeCollection = s.Doc.DocumentNode.SelectNodes("//table[@id='tblResult']/tr[1]/td")
-            Dim k As Integer = 0
-            For i As Integer = 1 To header.Count - 1
-                If HttpUtility.HtmlDecode(header(i).InnerText) = "报表部" & T Then k = i
-            Next
+            Dim k As Integer = DeptGroup()
             Assert.Greater(k, 0, "a column group for the department")
             Dim texts As New List(Of String)
             For Each name As String In New String() {"RptWord" & T, "RptGrp" & T & " **"}
@@ -277,6 +293,19 @@ Namespace Web
             CollectionAssert.AreEqual(New String() {"1", "2", "(1)", "1", "2", "(1)", "1", "(1)", "",
                                                     "1", "3", "(2)", "1", "3", "(2)", "5", "2", "4"}, texts)
             CollectionAssert.AreEqual(New String() {Names(0), Names(1)}, Listed(ComputerList & "?SoftwareID=" & Word & "&DeptID=" & Dept & "&DeptCal=1"))
+        End Sub
+
+        <Test()> Public Sub DepartmentalSoftwareStatEndsWithTheDepartmentTotals()
+            Open("Hyperlink2")
+            Dim k As Integer = DeptGroup()
+            Dim tds As HtmlNodeCollection = RowOf("tblResult", "Department Total")
+            Assert.IsNotNull(tds, "the totals row")
+            ' The department's Word and group: allocated 1 + 1, installed 2 + 3, free -3.
+            Dim texts As New List(Of String)
+            For i As Integer = 3 * k - 2 To 3 * k
+                texts.Add(HttpUtility.HtmlDecode(tds(i).InnerText).Trim)
+            Next
+            CollectionAssert.AreEqual(New String() {"2", "5", "(3)"}, texts)
         End Sub
 
         <Test()> Public Sub LicenseAvailabilityShowsLicencesBoughtAgainstInstalled()

@@ -248,6 +248,42 @@ Namespace Web
             Assert.AreEqual("4096 MB", page.Text("lblMemory"))
         End Sub
 
+        <Test()> Public Sub AScanWithNoSoftwareRecordsNoBlankTitleAndGoesOnToTheNetworkCards()
+            Dim name As String = Tag & "-A"
+            PostScan(name, "App", "", "AppVersion", "")
+            Dim id As Integer = ComputerID(name)
+            Assert.AreEqual(0, Count("SELECT COUNT(*) FROM ComputerSoftware cs INNER JOIN Software s ON cs.SoftwareID = s.SoftwareID " &
+                                     "WHERE cs.ComputerID = @p0 AND s.Description = ''", id))
+            CollectionAssert.DoesNotContain(LastScanItems(name), "发现不允许软件: ")
+            Assert.AreEqual(2, Count("SELECT COUNT(*) FROM NIC WHERE ComputerID = @p0", id))
+        End Sub
+
+        <Test()> Public Sub ARescanIsNoSerialNumberConflictWithItselfButWithAnotherComputerItIs()
+            PostScan(Tag & "-A", "SerialNo", Tag & "-SN")
+            PostScan(Tag & "-B")
+            Dim since As Date = Date.Now
+            PostScan(Tag & "-A", "SerialNo", Tag & "-SN")
+            StringAssert.DoesNotContain("序号沖突", SysLogSince(since))
+            PostScan(Tag & "-B", "SerialNo", Tag & "-SN")
+            StringAssert.Contains("扫瞄计算机 '" & Tag & "-B' 发现序号 '" & Tag & "-SN' 与另一计算机 '" & Tag & "-A' 序号相同。", SysLogSince(since))
+        End Sub
+
+        <Test()> Public Sub ARescanWhoseBIOSDateIsNoDateChangesNothingAndTheComputersPagesStillRead()
+            Dim name As String = Tag & "-A"
+            PostScan(name)
+            Dim id As Integer = ComputerID(name)
+            PostScan(name, "BIOSDate", "n/a", "Memory", "4096 MB")
+            Dim row As DataRow = SiteDb.Query("SELECT BIOSDate, Memory FROM Computers WHERE ComputerID = @p0", id).Rows(0)
+            Assert.AreEqual(New Date(2020, 1, 2), row("BIOSDate"))
+            Assert.AreEqual("2048 MB", row("Memory"), "SQL Server refuses the whole statement")
+            Dim web As WebSession = WebSession.LogIn()
+            For Each page As String In New String() {"Computer/computers.aspx", "Computer/edit.aspx"}
+                web.GetPage(page & "?ComputerID=" & id)
+                Assert.AreEqual("", web.Text("lblErrorMsg"), page)
+            Next
+            Assert.AreEqual(name, web.Fields("txtComputerName"))
+        End Sub
+
         <Test()> Public Sub AnImportedScanFileIsRecordedAsAScanWouldRecordIt()
             Dim name As String = Tag & "-A"
             Dim file As String = ScanFile(name, Tag & "-SN", "1024 MB")
