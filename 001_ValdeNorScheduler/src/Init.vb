@@ -35,6 +35,10 @@ Module Init
             regAppName = regSoftware.OpenSubKey(AppName, True)
             If regAppName Is Nothing Then
                 reader = GetReader()
+                If reader Is Nothing Then
+                    regSoftware.Close()
+                    Return
+                End If
                 line = reader.ReadLine()
 
                 ' The key is created before any line is parsed, so a failure partway through still
@@ -46,13 +50,13 @@ Module Init
                         ' spaces is not treated as a comment.
                         If line.Substring(0, 1) <> "#" Then
                             ' Only the text between the first and second '=' is stored, so
-                            ' "SERVER=a=b" stores "a". A known key with no '=' raises an error
-                            ' that ends the import.
+                            ' "SERVER=a=b" stores "a". A line with no '=' matches no key
+                            ' and is skipped.
                             parseString = line.Split("="c)
                             ' Keys match regardless of case but are not trimmed, so "PORT =1"
                             ' matches nothing. Unknown keys are ignored, and values are stored
                             ' untrimmed.
-                            option1 = parseString(0).ToUpper()
+                            If parseString.Length > 1 Then option1 = parseString(0).ToUpper() Else option1 = ""
 
                             Select Case option1
                                 Case "SERVER"
@@ -95,6 +99,7 @@ Module Init
                     line = reader.ReadLine()
                 End While
                 reader.Close()
+                regAppName.Close()
             Else
                 regAppName.Close()
             End If
