@@ -16,10 +16,11 @@ Module Util
         Dim regLocalMachine As RegistryKey
 
         regLocalMachine = Registry.LocalMachine
-        regSoftware = regLocalMachine.OpenSubKey("Software", True)
-        regAppName = regSoftware.OpenSubKey(AppName, True)
+        regSoftware = regLocalMachine.OpenSubKey("Software")
+        regAppName = regSoftware.OpenSubKey(AppName)
         If regAppName Is Nothing Then
-            regAppName = regSoftware.CreateSubKey(AppName)
+            regSoftware.Close()
+            Return ""
         End If
         GetRegValue = CStr(regAppName.GetValue(CStr(ConfigOption), ""))
         regAppName.Close()
