@@ -751,12 +751,12 @@ Partial Public Class frmWizard
             End If
         End If
 
-        ' Without schema setup nothing would create the database, so the ASPNET grant needs one
+        ' Without schema setup nothing would create the database, so either grant needs one
         ' that already exists.
-        If chkAddLogin.Checked Then
+        If chkAddLogin.Checked Or chkAddIUser.Checked Then
             If Not DBExists() Then
                 If Not chkInitSchema.Checked Then
-                    msg = "未能建立登入用戶予 " & Dns.GetHostName.ToUpper & "\ASPNET"
+                    msg = "未能建立登入用戶予 " & Dns.GetHostName.ToUpper & IIf(chkAddIUser.Checked, "\IUSR_" & Dns.GetHostName.ToUpper, "\ASPNET")
                     msg &= "数据库 '" & txtDB.Text & "' 不存在。"
                     MsgBox(msg, MsgBoxStyle.Exclamation)
                     con.Close()
