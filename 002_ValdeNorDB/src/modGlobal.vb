@@ -80,7 +80,6 @@ Module modGlobal
         s &= "CREATE INDEX [IX_ScanLogItems_NewValue] ON [dbo].[ScanLogItems]([NewValue]) ON [PRIMARY] " & cr
         s &= "CREATE INDEX [IX_SysLog_LogDate] ON [dbo].[SysLog]([LogDate]) ON [PRIMARY] " & cr
         s &= "CREATE INDEX [IX_SysLog_CatID] ON [dbo].[SysLog]([CatID]) ON [PRIMARY] " & cr
-        s &= "CREATE INDEX [IX_SysLog_Details] ON [dbo].[SysLog]([Details]) ON [PRIMARY] " & cr
         s &= "CREATE  INDEX [IX_Jobs_ComputerName] ON [dbo].[Jobs]([ComputerName]) ON [PRIMARY] " & cr
         s &= "CREATE  INDEX [IX_Jobs_Site] ON [dbo].[Jobs]([Site]) ON [PRIMARY] " & cr
         s &= "CREATE  INDEX [IX_Jobs_Department] ON [dbo].[Jobs]([Department]) ON [PRIMARY] " & cr
