@@ -132,7 +132,7 @@ Friend Module modInit
         s += "VALUES "
         ' The admin account gets UserID 0, the same ID that RoleMembers uses below, and starts
         ' with Expired = 0.
-        s += "(0, 'admin', '管理員', 'D033E22AE348AEB5660FC2140AEC35850C4DA997', 0)" & cr
+        s += "(0, 'admin', N'管理員', 'D033E22AE348AEB5660FC2140AEC35850C4DA997', 0)" & cr
         ' Links admin user 0 to role 0. The Roles and Users inserts above must run before this
         ' line.
         s += "INSERT INTO RoleMembers (RoleID, MemberID) VALUES (0, 0)" & cr
