@@ -10,10 +10,20 @@ Imports ValdeNor.Client.[Shared]
 Public Class Service1
     Inherits System.ServiceProcess.ServiceBase
     ''' <summary>
-    ''' Stops a second scan when another check lands in the same matching minute. Any enabled time
-    ''' slot that doesn't match the current minute clears it.
+    ''' Stops a second scan when another check lands in the same matching minute. It is cleared
+    ''' when no enabled time slot matches the current minute.
     ''' </summary>
     Private fRunning As Boolean
+    Private ReadOnly fRunningLock As New Object()
+    Private lastCheckedMinute As String
+
+    Private Function TryBeginScan() As Boolean
+        SyncLock fRunningLock
+            If fRunning Then Return False
+            fRunning = True
+            Return True
+        End SyncLock
+    End Function
 
     Public Sub New()
         MyBase.New()
@@ -140,12 +150,11 @@ Public Class Service1
                         ' Blank lines and lines starting with "#" are skipped.
                         If Not (strLine.Substring(0, 1) = "#") Then
                             ' Only the text between the first and second "=" is kept. A line with
-                            ' no "=" throws on aryString(1), and the Catch then ends the import at
-                            ' that line.
+                            ' no "=" matches no name and is skipped.
                             aryString = strLine.Split("="c)
                             ' Names match in any case but are not trimmed. "Server = x" matches
                             ' nothing, because the name is "SERVER " with a trailing space.
-                            strTmp = aryString(0).ToUpper
+                            If aryString.Length > 1 Then strTmp = aryString(0).ToUpper Else strTmp = ""
                             If strTmp = "SERVER" Then
                                 SetRegValue(Config.Server, aryString(1))
                             ElseIf strTmp = "PORT" Then
@@ -197,6 +206,9 @@ Public Class Service1
             If Not objReader Is Nothing Then
                 objReader.Close()
             End If
+            If Not ckey Is Nothing Then ckey.Close()
+            If Not skey Is Nothing Then skey.Close()
+            If Not ikey Is Nothing Then ikey.Close()
         End Try
     End Sub
 
@@ -288,12 +300,15 @@ Public Class Service1
                 End If
                 Time2Enabled = Util.String2Boolean(strTmp)
 
-                ' The enabled flags are not swapped, so Time1Enabled always governs the earlier
+                ' The enabled flags are swapped with the times, so each flag stays with its own
                 ' time.
                 If dtTime1 > dtTime2 Then ' Swap jika jam time1 melebihi time2
                     Dim dtTmp As DateTime = dtTime1
                     dtTime1 = dtTime2
                     dtTime2 = dtTmp
+                    Dim fTmp As Boolean = Time1Enabled
+                    Time1Enabled = Time2Enabled
+                    Time2Enabled = fTmp
                 End If
 
                 If Time1Enabled Or Time2Enabled Then
@@ -302,13 +317,12 @@ Public Class Service1
                         ' example, 10:00:01 matches "10:00".
                         If DateTime.Now.ToString("HH:mm") = dtTime1.ToString("HH:mm") Then
                             ' Time1 Matched
-                            If Not fRunning Then
-                                fRunning = True
+                            If TryBeginScan() Then
                                 ocxEventLog.WriteEntry("ValdeNor client is ready to scan this computer.")
                                 ScanMe()
                                 ocxEventLog.WriteEntry("ValdeNor client finished to scan this computer.")
                             End If
-                        Else
+                        ElseIf Not (Time2Enabled AndAlso DateTime.Now.ToString("HH:mm") = dtTime2.ToString("HH:mm")) Then
                             fRunning = False
                         End If
                     End If
@@ -316,13 +330,12 @@ Public Class Service1
                     If Time2Enabled Then
                         If DateTime.Now.ToString("HH:mm") = dtTime2.ToString("HH:mm") Then
                             ' Time2 Matched
-                            If Not fRunning Then
-                                fRunning = True
+                            If TryBeginScan() Then
                                 ocxEventLog.WriteEntry("ValdeNor client is ready to scan this computer.")
                                 ScanMe()
                                 ocxEventLog.WriteEntry("ValdeNor client finished to scan this computer.")
                             End If
-                        Else
+                        ElseIf Not (Time1Enabled AndAlso DateTime.Now.ToString("HH:mm") = dtTime1.ToString("HH:mm")) Then
                             fRunning = False
                         End If
                     End If
@@ -384,11 +397,14 @@ Public Class Service1
     End Sub
 
     ''' <summary>
-    ''' Only second 1 triggers a check. Elapsed timing is not exact, so a minute can be missed or
-    ''' checked twice.
+    ''' The first tick at or after second 1 of each minute triggers a check, so a late tick does
+    ''' not skip a minute.
     ''' </summary>
     Private Sub Timer1_Elapsed(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs) Handles Timer1.Elapsed
-        If DateTime.Now.Second = 1 Then
+        Dim dtNow As DateTime = DateTime.Now
+        Dim strMinute As String = dtNow.ToString("yyyyMMddHHmm")
+        If dtNow.Second >= 1 AndAlso strMinute <> lastCheckedMinute Then
+            lastCheckedMinute = strMinute
             RunApp()
         End If
     End Sub

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports Microsoft.Win32
 
 ''' <summary>
 ''' The client service started as the README starts it, under mono-service, with an event log of
@@ -38,5 +39,30 @@ Public Class ServiceTests
         Dim entries As String = RunService(folder, "started successfully", 20)
         StringAssert.Contains("ValdeNor client started successfully and is in running state.", entries)
         StringAssert.Contains("Source: ValdeNorClient", entries)
+    End Sub
+
+    <Test()> Public Sub ASlotGivenTheLaterTimeKeepsItsOwnSwitchWhenTheServiceOrdersTheTimes()
+        ' The enabled first slot is this minute and the disabled second one is midnight, so the
+        ' service swaps the two times before it compares them.
+        Do While Date.Now.Second > 40 OrElse Date.Now.ToString("HH:mm") = "00:00"
+            Threading.Thread.Sleep(1000)
+        Loop
+        Dim key As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\IT Walker")
+        key.SetValue("16", "-1")
+        key.SetValue("11", Date.Now.ToString("HH:mm"))
+        key.SetValue("12", "True")
+        key.SetValue("13", "00:00")
+        key.SetValue("14", "False")
+        key.SetValue("101", "localhost")
+        key.SetValue("104", CStr(AgentTests.FreePort()))
+        key.Flush()
+        key.Close()
+        Dim folder As String = Path.Combine(Path.GetTempPath(), "valdenor-service-slots")
+        If Directory.Exists(folder) Then Directory.Delete(folder, True)
+        Try
+            StringAssert.Contains("ValdeNor client is ready to scan this computer.", RunService(folder, "ready to scan", 20))
+        Finally
+            Registry.LocalMachine.CreateSubKey("Software").DeleteSubKeyTree("IT Walker", False)
+        End Try
     End Sub
 End Class
