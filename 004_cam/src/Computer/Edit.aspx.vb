@@ -341,6 +341,7 @@ Namespace Computer
             logmsg &= "计算机记录'" & txtComputerName.Text & "' "
 
             If ValidateName() = False Then
+                If Me.lblErrorMsg.Text <> "" Then Exit Sub
                 logmsg &= "失败。计算机名称'" & Me.txtComputerName.Text & "'已经存在。"
                 objHelp.AddSysLog(logmsg, SysLogCategory.Error, UserName)
 
@@ -877,12 +878,13 @@ Namespace Computer
                 '***
                 ' *  Read the computer's current values
                 ' *****
-                strQuery = "SELECT Computers.*, DeptName, SiteName, TypeName, Status "
+                strQuery = "SELECT Computers.*, DeptName, SiteName, TypeName, Status, SIName "
                 strQuery &= "FROM Computers INNER JOIN "
                 strQuery &= "ComputerStatuses ON Computers.StatusID = ComputerStatuses.StatusID INNER JOIN "
                 strQuery &= "MachineTypes ON Computers.TypeID = MachineTypes.TypeID LEFT OUTER JOIN "
                 strQuery &= "Depts ON Computers.DeptID = Depts.DeptID LEFT OUTER JOIN "
-                strQuery &= "Sites ON Computers.SiteID = Sites.SiteID "
+                strQuery &= "Sites ON Computers.SiteID = Sites.SiteID LEFT OUTER JOIN "
+                strQuery &= "SI ON Computers.MAVendor = SI.SID "
                 strQuery &= "WHERE ComputerID = " & Me.lblComputerID.Text
 
                 ds = objHelp.GetDataSet(strQuery)
@@ -899,13 +901,13 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("DeptID") Then
-                            ScanLog.AddItem("部门变更", "", Me.cboDeptID.SelectedItem.Text)
+                            If CType(Me.cboDeptID.SelectedValue, Double) <> 0 Then ScanLog.AddItem("部门变更", "", Me.cboDeptID.SelectedItem.Text)
                         ElseIf dr("DeptID") <> Me.cboDeptID.SelectedItem.Value Then
                             ScanLog.AddItem("部门名称变更", CType(dr("DeptName"), String), Me.cboDeptID.SelectedItem.Text)
                         End If
 
                         If dr.IsNull("SiteID") Then
-                            ScanLog.AddItem("地点变更", "", Me.cboSiteID.SelectedItem.Text)
+                            If CType(Me.cboSiteID.SelectedValue, Double) <> 0 Then ScanLog.AddItem("地点变更", "", Me.cboSiteID.SelectedItem.Text)
                         ElseIf dr("SiteID") <> Me.cboSiteID.SelectedItem.Value Then
                             ScanLog.AddItem("地点变更", CType(dr("SiteName"), String), Me.cboSiteID.SelectedItem.Text)
                         End If
@@ -923,7 +925,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("IP") Then
-                            ScanLog.AddItem("IP地址变更", "", txtIP.Text)
+                            If txtIP.Text.Trim <> "" Then ScanLog.AddItem("IP地址变更", "", txtIP.Text)
                         Else
                             If Not (Convert.ToString(dr("IP")).ToLower.Equals(txtIP.Text.ToLower)) Then
                                 ScanLog.AddItem("IP地址变更", CType(dr("IP"), String), txtIP.Text)
@@ -931,7 +933,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Make") Then
-                            ScanLog.AddItem("制造商变更", "", txtMake.Text)
+                            If txtMake.Text.Trim <> "" Then ScanLog.AddItem("制造商变更", "", txtMake.Text)
                         Else
                             If Not (Convert.ToString(dr("Make")).ToLower.Equals(txtMake.Text.ToLower)) Then
                                 ScanLog.AddItem("制造商变更", CType(dr("Make"), String), txtMake.Text)
@@ -939,7 +941,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Model") Then
-                            ScanLog.AddItem("型号变更", "", txtModel.Text)
+                            If txtModel.Text.Trim <> "" Then ScanLog.AddItem("型号变更", "", txtModel.Text)
                         Else
                             If Not (Convert.ToString(dr("Model")).ToLower.Equals(txtModel.Text.ToLower)) Then
                                 ScanLog.AddItem("型号变更", CType(dr("Model"), String), txtModel.Text)
@@ -947,7 +949,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("SerialNo") Then
-                            ScanLog.AddItem("序号变更", "", txtSerialNo.Text)
+                            If txtSerialNo.Text.Trim <> "" Then ScanLog.AddItem("序号变更", "", txtSerialNo.Text)
                         Else
                             If Not (Convert.ToString(dr("SerialNo")).ToLower.Equals(txtSerialNo.Text.ToLower)) Then
                                 ScanLog.AddItem("序号变更", CType(dr("SerialNo"), String), txtSerialNo.Text)
@@ -955,7 +957,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Memory") Then
-                            ScanLog.AddItem("内存变更", "", txtMemory.Text)
+                            If txtMemory.Text.Trim <> "" Then ScanLog.AddItem("内存变更", "", txtMemory.Text)
                         Else
                             If Not (Convert.ToString(dr("Memory")).ToLower.Equals(txtMemory.Text.ToLower)) Then
                                 ScanLog.AddItem("内存变更", CType(dr("Memory"), String), txtMemory.Text)
@@ -963,7 +965,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("OS") Then
-                            ScanLog.AddItem("操作系统变更", "", txtOS.Text & " " & txtVersion.Text & " " & txtBuild.Text & " " & txtServicePack.Text)
+                            If (txtOS.Text & txtVersion.Text & txtBuild.Text & txtServicePack.Text).Trim <> "" Then ScanLog.AddItem("操作系统变更", "", txtOS.Text & " " & txtVersion.Text & " " & txtBuild.Text & " " & txtServicePack.Text)
                         Else
                             If Not (Convert.ToString(dr("OS")).ToLower.Equals(txtOS.Text.ToLower)) _
                                 Or Not (Convert.ToString(dr("Version")).ToLower.Equals(txtVersion.Text.ToLower)) _
@@ -974,7 +976,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Owner") Then
-                            ScanLog.AddItem("所有人变更", "", txtOwner.Text)
+                            If txtOwner.Text.Trim <> "" Then ScanLog.AddItem("所有人变更", "", txtOwner.Text)
                         Else
                             If Not (Convert.ToString(dr("Owner")).ToLower.Equals(txtOwner.Text.ToLower)) Then
                                 ScanLog.AddItem("所有人变更", CType(dr("Owner"), String), txtOwner.Text)
@@ -982,7 +984,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Language") Then
-                            ScanLog.AddItem("语言变更", "", txtLanguage.Text)
+                            If txtLanguage.Text.Trim <> "" Then ScanLog.AddItem("语言变更", "", txtLanguage.Text)
                         Else
                             If Not (Convert.ToString(dr("Language")).ToLower.Equals(txtLanguage.Text.ToLower)) Then
                                 ScanLog.AddItem("语言变更", CType(dr("Language"), String), txtLanguage.Text)
@@ -990,7 +992,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Vendor") Then
-                            ScanLog.AddItem("锁售商变更", "", txtVendor.Text)
+                            If txtVendor.Text.Trim <> "" Then ScanLog.AddItem("锁售商变更", "", txtVendor.Text)
                         Else
                             If Not (Convert.ToString(dr("Vendor")).ToLower.Equals(txtVendor.Text.ToLower)) Then
                                 ScanLog.AddItem("锁售商变更", CType(dr("Vendor"), String), txtVendor.Text)
@@ -1010,7 +1012,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("InvoiceNo") Then
-                            ScanLog.AddItem("发票编号变更", "", txtInvoiceNo.Text)
+                            If txtInvoiceNo.Text.Trim <> "" Then ScanLog.AddItem("发票编号变更", "", txtInvoiceNo.Text)
                         Else
                             If Not (Convert.ToString(dr("InvoiceNo")).ToLower.Equals(txtInvoiceNo.Text.ToLower)) Then
                                 ScanLog.AddItem("发票编号变更", CType(dr("InvoiceNo"), String), txtInvoiceNo.Text)
@@ -1018,10 +1020,10 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("MAVendor") Then
-                            ScanLog.AddItem("服务供货商变更", "", cboMAVendor.SelectedItem.Text)
+                            If CType(cboMAVendor.SelectedValue, Double) <> 0 Then ScanLog.AddItem("服务供货商变更", "", cboMAVendor.SelectedItem.Text)
                         Else
                             If dr("MAVendor") <> cboMAVendor.SelectedValue Then
-                                ScanLog.AddItem("服务供货商变更", CType(dr("MAVendor"), String), cboMAVendor.SelectedItem.Text)
+                                ScanLog.AddItem("服务供货商变更", Convert.ToString(dr("SIName")), cboMAVendor.SelectedItem.Text)
                             End If
                         End If
 
@@ -1038,7 +1040,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("MANo") Then
-                            ScanLog.AddItem("保修合约编号变更", "", txtMANo.Text)
+                            If txtMANo.Text.Trim <> "" Then ScanLog.AddItem("保修合约编号变更", "", txtMANo.Text)
                         Else
                             If Not (Convert.ToString(dr("MANo")).ToLower.Equals(txtMANo.Text.ToLower)) Then
                                 ScanLog.AddItem("保修合约编号变更", CType(dr("MANo"), String), txtMANo.Text)
@@ -1046,7 +1048,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("MailTo") Then
-                            ScanLog.AddItem("收信人变更", "", txtMailTo.Text)
+                            If txtMailTo.Text.Trim <> "" Then ScanLog.AddItem("收信人变更", "", txtMailTo.Text)
                         Else
                             If Not (Convert.ToString(dr("MailTo")).ToLower.Equals(txtMailTo.Text.ToLower)) Then
                                 ScanLog.AddItem("收信人变更", CType(dr("MailTo"), String), txtMailTo.Text)
@@ -1054,7 +1056,7 @@ Namespace Computer
                         End If
 
                         If dr.IsNull("Cc") Then
-                            ScanLog.AddItem(" 副本变更", "", txtCc.Text)
+                            If txtCc.Text.Trim <> "" Then ScanLog.AddItem(" 副本变更", "", txtCc.Text)
                         Else
                             If Not (Convert.ToString(dr("Cc")).ToLower.Equals(txtCc.Text.ToLower)) Then
                                 ScanLog.AddItem(" 副本变更", CType(dr("Cc"), String), txtCc.Text)
@@ -1079,7 +1081,6 @@ Namespace Computer
                         ScanLog.AddItem("语言", "", Me.txtLanguage.Text)
                         ScanLog.AddItem("BIOS日期", "", Me.txtBIOSDate.Text)
                         ScanLog.AddItem("BIOS版本", "", Me.txtBIOSVersion.Text)
-                        ScanLog.AddItem("语言", "", Me.txtLanguage.Text)
                         ScanLog.AddItem("锁售商", "", Me.txtVendor.Text)
                         ScanLog.AddItem("发票日期", "", Me.txtPurchaseDate.Text)
                         ScanLog.AddItem("发票编号", "", Me.txtInvoiceNo.Text)

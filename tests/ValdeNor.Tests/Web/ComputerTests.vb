@@ -278,6 +278,8 @@ Namespace Web
             s.SelectText("cboStatus", "使用中")
             Save()
             Assert.IsTrue(s.Fields.ContainsKey("chkClose"), s.Text("lblErrorMsg"))
+            ' The fields left empty are no change in the computer's log.
+            CollectionAssert.AreEquivalent(New String() {"最后登入者变更: bob", "状态变更: 使用中"}, ScanTests.LastScanItems(prefix & "A"))
             Detail(id)
             Assert.AreEqual("bob", s.Text("lblUserName"))
             Assert.AreEqual("使用中", s.Text("lblStatus"))
