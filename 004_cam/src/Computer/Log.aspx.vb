@@ -152,13 +152,14 @@ Public Class Log
 			objHelp.AddSysLog(strException, SysLogCategory.Error, UserName)
 
 			lblErrorMsg.Text &= ex.Message
-			divError.Visible = False
+			divError.Visible = True
 		End Try
 	End Sub
 
 	Private Sub BindYears(ByVal Combo As DropDownList)
 		Dim intMax, intMin, year As Integer
 
+		If dsLog Is Nothing Then Return
 		With dsLog.Tables(0).Rows
 			If .Count > 0 Then
 				' MIN and MAX return one row even when ScanLog is empty, with NULLs in both
@@ -203,7 +204,7 @@ Public Class Log
 			objHelp.AddSysLog(strException, SysLogCategory.Error, UserName)
 
 			lblErrorMsg.Text &= ex.Message
-			divError.Visible = False
+			divError.Visible = True
 		End Try
 	End Sub
 
