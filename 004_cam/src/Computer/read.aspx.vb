@@ -253,9 +253,9 @@ Public Class Read
                     lblMAExpiry.Text = Format(objDataRow("MAExpiryDate"), "D")
                 End If
                 If Not objDataRow.IsNull("MANo") Then lblMANo.Text = objDataRow("MANo")
-                If Not objDataRow.IsNull("MAVendor") Then lblMAVendor.Text = objDataRow("SIName")
+                If Not objDataRow.IsNull("SIName") Then lblMAVendor.Text = objDataRow("SIName")
                 If Not objDataRow.IsNull("PONo") Then lblPONo.Text = objDataRow("PONo")
-                If Not objDataRow.IsNull("Remarks") Then lblRemark.Text = Convert.ToString(objDataRow("Remarks")).Replace(vbCr, "<BR>")
+                If Not objDataRow.IsNull("Remarks") Then lblRemark.Text = Server.HtmlEncode(Convert.ToString(objDataRow("Remarks"))).Replace(vbCr, "<BR>")
 
                 If Not objDataRow.IsNull("BIOSDate") Then lblBIOSDate.Text = Convert.ToDateTime(objDataRow("BIOSDate")).ToString("D")
                 If Not objDataRow.IsNull("BIOSVersion") Then lblBIOSVersion.Text = objDataRow("BIOSVersion")
@@ -364,7 +364,7 @@ Public Class Read
             sSQL = "select DiskID, Model, Interface, "
             sSQL &= "CASE "
             sSQL &= "WHEN (SELECT SUM(Capacity) FROM Partitions WHERE DiskID = Disks.DiskID) > Capacity THEN "
-            sSQL &= "(SELECT SUM(Capacity) FROM Partitions WHERE DiskID = Disks.DiskID) / (1024 * 1024) "
+            sSQL &= "(SELECT SUM(Capacity) FROM Partitions WHERE DiskID = Disks.DiskID) / (CASE WHEN Capacity < (1024 * 1024 * 1024) THEN (1024 * 1024) ELSE (1024 * 1024 * 1024) END) "
             sSQL &= "ELSE "
             sSQL &= "CASE "
             sSQL &= "WHEN Capacity < (1024 * 1024 * 1024) THEN "
@@ -1053,7 +1053,7 @@ Public Class Read
             End If
 
             BindComputers()
-            cboComputers.Visible = dgPeripherals.Items.Count > 0
+            cboComputers.Visible = dgPeripherals.Items.Count > 0 AndAlso New Security().GetPermission(Task.ComputerPeripheralEdit)
             cmdMoveAccessory.Visible = cboComputers.Visible
         Else
 
@@ -1066,7 +1066,7 @@ Public Class Read
 
                 chkReload.Checked = False
                 BindPeripherals()
-                cboComputers.Visible = dgPeripherals.Items.Count > 0
+                cboComputers.Visible = dgPeripherals.Items.Count > 0 AndAlso New Security().GetPermission(Task.ComputerPeripheralEdit)
                 cmdMoveAccessory.Visible = cboComputers.Visible
             End If
         End If
