@@ -125,7 +125,9 @@ Public Class Status
                         nID &= StatusID & ","
                         strDetails &= hl.Text & vbNewLine
                     Else
-                        lblErrorMsg.Text &= "删除计算机状态 '" & hl.Text & "' 被拒绝因为有计算机属於这状态。"
+                        If Not divError.Visible Then
+                            lblErrorMsg.Text &= "删除计算机状态 '" & hl.Text & "' 被拒绝因为有计算机属於这状态。"
+                        End If
                         divError.Visible = True
                         Exit Sub
                     End If
@@ -241,6 +243,7 @@ Public Class Status
 
             Return (ds.Tables(0).Rows.Count = 0)
         Catch Exp As Exception
+            objHelp.AddSysLog(Exp.Message & vbNewLine & vbNewLine & Exp.StackTrace, SysLogCategory.Error, UserName)
             lblErrorMsg.Text &= Exp.Message
             divError.Visible = True
         End Try
@@ -341,10 +344,16 @@ Public Class StatusEdit
                     End If
                 Else
                     nCat = SysLogCategory.Error
-                    strAction &= "失敗，由於状态名称"
-                    strAction &= "'" & txtName.Text & "' 經已存在。"
-                    lblErrorMsg.Text &= "状态名称經已存在。"
-                    divError.Visible = True
+                    If divError.Visible Then
+                        strAction &= "失敗"
+                        strAction &= vbNewLine & vbNewLine
+                        strAction &= lblErrorMsg.Text
+                    Else
+                        strAction &= "失敗，由於状态名称"
+                        strAction &= "'" & txtName.Text & "' 經已存在。"
+                        lblErrorMsg.Text &= "状态名称經已存在。"
+                        divError.Visible = True
+                    End If
                 End If
                 objHelp.AddSysLog(strAction, nCat, UserName)
             End If
