@@ -213,7 +213,7 @@ Public Class ComputerPeripheral
 
         Else
 
-            lblErrorMsg.Text &= ""
+            lblErrorMsg.Text = ""
             divError.Visible = False
 
             If Not txtPeripheralID.Text = "" Then
