@@ -106,9 +106,12 @@ Public Class EmailConfig
             Else
                 If Not objSecure.GetPermission(Task.ConfigEdit) Then Response.Redirect("../default.aspx")
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 

@@ -373,6 +373,10 @@ Namespace Web
                 For Each page As String In New String() {"security/Users.aspx", "security/roles.aspx", "security/Tasks.aspx", "config/Config.aspx"}
                     s.GetPage(page)
                     Assert.AreEqual(WebSession.BaseUrl & "default.aspx", s.Url, page)
+                    ' So is a visitor who has not logged in.
+                    Dim visitor As New WebSession
+                    visitor.GetPage(page)
+                    Assert.AreEqual(WebSession.BaseUrl & "default.aspx", visitor.Url, "not logged in: " & page)
                 Next
                 s.GetPage("security/UserEdit.aspx")
                 Assert.AreEqual("新增用戶被拒绝", s.Text("lblErrorMsg"))
