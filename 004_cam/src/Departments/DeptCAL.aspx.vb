@@ -319,7 +319,7 @@ Public Class DeptCAL
         divError.Visible = False
 
         If Not Page.IsPostBack Then
-            If Not Request.QueryString("id") Then
+            If Not Request.QueryString("id") Is Nothing Then
                 If IsNumeric(Request.QueryString("id")) Then
                     lblID.Text = Request.QueryString("id")
                     '*** MAIN ***
