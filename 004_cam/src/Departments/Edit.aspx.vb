@@ -157,6 +157,10 @@ Public Class Edit
                 strLogMsg &= vbCrLf
                 strLogMsg &= strErrMsg
             End If
+        ElseIf divError.Visible Then
+            objCategory = SysLogCategory.Error
+            strLogMsg &= "修改部门失败。"
+            strLogMsg &= vbCrLf & vbCrLf & lblErrorMsg.Text
         Else
             objCategory = SysLogCategory.Error
             strLogMsg &= "修改部门失败。部门名称"
