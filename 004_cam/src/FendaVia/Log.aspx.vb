@@ -139,6 +139,7 @@ Namespace FendaVia
             divError.Visible = False
 
             dgItems.PageSize = CInt(cboPageSize.SelectedItem.Value)
+            dgItems.CurrentPageIndex = 0
             BindGrid()
         End Sub
 
