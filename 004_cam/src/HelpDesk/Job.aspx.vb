@@ -383,6 +383,7 @@ Namespace HelpDesk
 
                 If chkReload.Checked Then
                     chkReload.Checked = False
+                    dgItems.CurrentPageIndex = 0
 
                     If txtStatus.Text = "999" Then
                         txtFrom.Text = ""
