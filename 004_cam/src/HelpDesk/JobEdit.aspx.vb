@@ -544,7 +544,7 @@ Public Class JobEdit
             If Me.txtContactPhone.Text.Trim = "" Then
                 sSQL &= "ContactPhone = NULL, "
             Else
-                sSQL &= "ContactPhone = '" & Me.txtContactPhone.Text.Trim.Replace("'", "''") & "', "
+                sSQL &= "ContactPhone = N'" & Me.txtContactPhone.Text.Trim.Replace("'", "''") & "', "
             End If
 
             If Me.txtUser.Text.Trim = "" Then
@@ -556,13 +556,13 @@ Public Class JobEdit
             If Me.txtUserPhone.Text.Trim = "" Then
                 sSQL &= "UserPhone = NULL, "
             Else
-                sSQL &= "UserPhone = '" & Me.txtUserPhone.Text.Trim.Replace("'", "''") & "', "
+                sSQL &= "UserPhone = N'" & Me.txtUserPhone.Text.Trim.Replace("'", "''") & "', "
             End If
 
             If Me.txtResponsible.Text.Trim = "" Then
                 sSQL &= "Responsible = NULL "
             Else
-                sSQL &= "Responsible = '" & Me.txtResponsible.Text.Trim.Replace("'", "''") & "' "
+                sSQL &= "Responsible = N'" & Me.txtResponsible.Text.Trim.Replace("'", "''") & "' "
             End If
 
             sSQL &= "WHERE JobID = " & nID
@@ -694,6 +694,7 @@ Public Class JobEdit
                 'get SI contact name and email
                 Dim strContact, strMail As String
                 SendMailGetSIInfo(strContact, strMail)
+                If strMail = "" Then Exit Sub
 
                 'compose e-mail object
                 Dim objMail As New EmailAgent()
@@ -827,12 +828,12 @@ Public Class JobEdit
         Try
             strSQL = "SELECT Contact, Email FROM SI WHERE SID = " & Me.cboSI.SelectedValue
             Dim objRow As DataRow = objHelp.GetDataSet(strSQL).Tables(0).Rows(0)
-            Name = CType(objRow.Item("Contact"), String)
-            Email = CType(objRow.Item("Email"), String)
+            Name = Convert.ToString(objRow.Item("Contact"))
+            Email = Convert.ToString(objRow.Item("Email"))
             objRow = Nothing
         Catch ex As Exception
             objError = ex
-            Me.lblErrorMsg.Text = objError.Message
+            Me.lblErrorMsg.Text &= objError.Message
             Me.divError.Visible = True
         End Try
     End Function
