@@ -249,7 +249,7 @@ Public Class JobLog
             nID = dgSolutions.DataKeys(dgItem.ItemIndex)
             If chkDelete.Checked = True Then
                 strID &= nID & ","
-                strNames &= dgItem.Cells(1).Text
+                strNames &= dgItem.Cells(1).Text & vbCrLf
             End If
         Next
 
