@@ -134,11 +134,17 @@ Public Class SIEdit
 		If ValidateAll() Then
 			If Save(nID, ErrMsg) Then
 				chkClose.Checked = True
+				LogCategory = SysLogCategory.Modification
 				If lblSID.Text = 0 Then
 					lblSID.Text = nID
+					sLogMsg &= "新增服务供货商记录成功。"
+				Else
+					sLogMsg &= "修改服务供货商记录成功。"
 				End If
-				LogCategory = SysLogCategory.Modification
-				sLogMsg &= "修改服务供货商记录成功。"
+				lblName.Text = txtName.Text
+				lblContact.Text = txtContact.Text
+				lblPhone.Text = txtPhone.Text
+				lblEmail.Text = txtEmail.Text
 			Else
 				LogCategory = SysLogCategory.Error
 				sLogMsg &= "修改服务供货商记录失败。"
@@ -258,9 +264,11 @@ Public Class SIEdit
 		Dim ErrMsg As String = "The process failed because "
 
 		If Not ValidateName() Then
-			ErrMsg &= "服务供货商名称 "
-			ErrMsg &= "'" & txtName.Text & "' 已经存在。"
-			lblErrorMsg.Text &= "服务供货商名称已经存在<br>"
+			If Not divError.Visible Then
+				ErrMsg &= "服务供货商名称 "
+				ErrMsg &= "'" & txtName.Text & "' 已经存在。"
+				lblErrorMsg.Text &= "服务供货商名称已经存在<br>"
+			End If
 
 			divError.Visible = True
 			AllValidated = True
