@@ -82,10 +82,16 @@ Public Class SolutionCatEdit : Inherits System.Web.UI.Page
          End If
       Else
          LogCategory = SysLogCategory.Error
-         LogFields &= "修改解决方案种类记录失败。解决方案种类名称"
-         LogFields &= "'" & txtName.Text & "' 已经存在。"
-         lblErrorMsg.Text &= "解决方案种类名称已经存在。"
-         divError.Visible = True
+         If divError.Visible Then
+            LogFields &= "修改解决方案种类记录失败。"
+            LogFields &= vbNewLine & vbNewLine
+            LogFields &= lblErrorMsg.Text
+         Else
+            LogFields &= "修改解决方案种类记录失败。解决方案种类名称"
+            LogFields &= "'" & txtName.Text & "' 已经存在。"
+            lblErrorMsg.Text &= "解决方案种类名称已经存在。"
+            divError.Visible = True
+         End If
       End If
       objHelp.AddSysLog(LogFields, LogCategory, UserName)
    End Sub
