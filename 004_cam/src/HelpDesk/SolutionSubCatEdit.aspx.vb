@@ -80,6 +80,11 @@ Public Class SolutionSubCatEdit : Inherits System.Web.UI.Page
             LogFields &= vbNewLine & vbNewLine
             LogFields &= ErrMsg
          End If
+      ElseIf divError.Visible Then
+         LogCategory = SysLogCategory.Error
+         LogFields &= "修改解决方案记录失败。"
+         LogFields &= vbNewLine & vbNewLine
+         LogFields &= lblErrorMsg.Text
       Else
          LogCategory = SysLogCategory.Error
          LogFields &= "修改解决方案记录失败。解决方案名称"
