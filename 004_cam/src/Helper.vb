@@ -59,9 +59,12 @@ Public Class Helper
     Dim Cmd As SqlCommand
     Dim Cnn As New SqlConnection(DSN)
     Cmd = New SqlCommand(SQL, Cnn)
-    Cnn.Open()
-    Cmd.ExecuteNonQuery()
-    Cnn.Close()
+    Try
+      Cnn.Open()
+      Cmd.ExecuteNonQuery()
+    Finally
+      Cnn.Close()
+    End Try
     Return True
   End Function
 
