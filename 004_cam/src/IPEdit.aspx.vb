@@ -112,6 +112,10 @@ Public Class IPEdit
             Exit Sub
         End If
 
+        If Not Page.IsValid Then
+            Exit Sub
+        End If
+
         ' These checks repeat the validators on the server side, because a post can skip client
         ' validation.
         If txtIP1.Text.Trim = "" Then
