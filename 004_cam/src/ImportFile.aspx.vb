@@ -532,7 +532,6 @@ Public Class ImportFile
                 Case Else
                     sql &= CStr(1)
             End Select
-            Response.Write(sql)
             Dim Rows As DataRowCollection = objHelp.GetDataSet(sql).Tables(0).Rows
             If Rows.Count = 0 Then Return 1
             Return CByte(Rows(0).Item(0))
@@ -1113,8 +1112,11 @@ Public Class ImportFile
                 For Each dr In ds.Tables(0).Rows
                     CPerID = ComputerPeripheralExists(PerID)
                     If CPerID <> 0 Then
+                        Dim drStored As DataRow = dr
+                        Dim Matches() As DataRow = ds.Tables(0).Select("ComputerPeripheralID = " & CStr(CPerID))
+                        If Matches.Length > 0 Then drStored = Matches(0)
                         If Convert.ToString(drImport("SerialNo")).ToLower <> _
-                            Convert.ToString(dr("SerialNo")).ToLower Then
+                            Convert.ToString(drStored("SerialNo")).ToLower Then
                             sql = "UPDATE ComputerPeripherals SET "
                             sql &= "SerialNo = '" & Convert.ToString(drImport("SerialNo")).Replace("'", "''") & "' "
                             sql &= "WHERE ComputerPeripheralID = " & CStr(CPerID)
@@ -1372,7 +1374,7 @@ Public Class ImportFile
                 Return sql
             Else
                 Dim sql As String = "UPDATE Computers SET "
-                sql &= "ComputerName = '" & Convert.ToString(.Item("ComputerName")).Trim.Replace("'", "''") & "', "
+                sql &= "ComputerName = N'" & Convert.ToString(.Item("ComputerName")).Trim.Replace("'", "''") & "', "
 
                 If Not .IsNull("AssetNo") Then
                     sql &= "AssetNo = N'" & Convert.ToString(.Item("AssetNo")).Trim.Replace("'", "''") & "', "
@@ -1425,13 +1427,13 @@ Public Class ImportFile
                     sql &= "END, "
                 End If
 
-                sql &= "Memory = N'" & .Item("Memory").Trim.Replace("'", "''") & "', "
-                sql &= "IP = N'" & .Item("IP").Trim.Replace("'", "''") & "', "
-                sql &= "OS = N'" & .Item("OS").Trim.Replace("'", "''") & "', "
-                sql &= "Version = N'" & .Item("Version").Trim.Replace("'", "''") & "', "
-                sql &= "Build = N'" & .Item("Build").Trim.Replace("'", "''") & "', "
-                sql &= "ServicePack = N'" & .Item("ServicePack").Trim.Replace("'", "''") & "', "
-                sql &= "Language = N'" & .Item("Language").Trim.Replace("'", "''") & "', "
+                sql &= "Memory = N'" & Convert.ToString(.Item("Memory")).Trim.Replace("'", "''") & "', "
+                sql &= "IP = N'" & Convert.ToString(.Item("IP")).Trim.Replace("'", "''") & "', "
+                sql &= "OS = N'" & Convert.ToString(.Item("OS")).Trim.Replace("'", "''") & "', "
+                sql &= "Version = N'" & Convert.ToString(.Item("Version")).Trim.Replace("'", "''") & "', "
+                sql &= "Build = N'" & Convert.ToString(.Item("Build")).Trim.Replace("'", "''") & "', "
+                sql &= "ServicePack = N'" & Convert.ToString(.Item("ServicePack")).Trim.Replace("'", "''") & "', "
+                sql &= "Language = N'" & Convert.ToString(.Item("Language")).Trim.Replace("'", "''") & "', "
 
                 If Convert.ToString(.Item("BIOSVersion")).Trim = "" Then
                     sql &= "BIOSVersion = NULL, "

@@ -292,6 +292,7 @@ Namespace Web
             web.GetPage("ImportFile.aspx")
             Upload(web, "txtFile", name & ".txt", file, "cmdImport")
             Assert.AreEqual("计算机 '" & name & "' 扫瞄纪录导入成功.", web.Text("lblErrorMsg"))
+            StringAssert.DoesNotContain("FROM MachineTypes", web.Html, "no SQL is written into the page")
 
             Dim row As DataRow = SiteDb.Query("SELECT * FROM Computers WHERE ComputerName = @p0", name).Rows(0)
             Dim id As Integer = CInt(row("ComputerID"))
@@ -309,6 +310,11 @@ Namespace Web
                                               "WHERE cp.ComputerID = @p0 AND p.Description = @p1", id, Tag & " Printer").Rows(0)(0)))
             Assert.AreEqual("导入计算机纪录", CStr(SiteDb.Query("SELECT Status FROM ScanLog WHERE ComputerName = @p0", name).Rows(0)(0)).Trim)
             CollectionAssert.Contains(LastScanItems(name), "发现新计算机: " & name)
+
+            ' The same computer imported again, its file without a memory line, is still updated.
+            web.GetPage("ImportFile.aspx")
+            Upload(web, "txtFile", name & ".txt", file.Replace("ram=1024 MB" & vbCrLf, "").Replace("model=Box 9", "model=Box 10"), "cmdImport")
+            Assert.AreEqual("Box 10", SiteDb.Scalar("SELECT Model FROM Computers WHERE ComputerID = @p0", id))
         End Sub
 
         ''' <summary>Posts the page's form with one file chosen, as a browser posts a multipart form.</summary>
