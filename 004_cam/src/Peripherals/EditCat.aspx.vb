@@ -26,6 +26,7 @@ Namespace Peripherals
 
         Private objHelp As Helper
         Private UserName As String
+        Private ValidateErr As String
 
         Private Sub BindCat()
 
@@ -98,8 +99,8 @@ Namespace Peripherals
             End If
             Log &= vbNewLine
 
-            ' ValidateName also returns False if its query throws, which takes the duplicate-name
-            ' branch.
+            ' ValidateName also returns False if its query throws; ValidateErr then holds the error
+            ' for the log.
             If ValidateName() Then
                 If Save(CatID, ErrMsg) Then
                     If CType(txtCatID.Text, Double) = 0 Then
@@ -118,9 +119,15 @@ Namespace Peripherals
                 End If
             Else
                 Category = SysLogCategory.Error
-                Log &= "失败。外设种类名称 "
-                Log &= "'" & txtName.Text & "' 已经存在。"
-                lblErrorMsg.Text &= "外设名称已经存在"
+                If ValidateErr <> "" Then
+                    Log &= "失败"
+                    Log &= vbNewLine & vbNewLine
+                    Log &= ValidateErr
+                Else
+                    Log &= "失败。外设种类名称 "
+                    Log &= "'" & txtName.Text & "' 已经存在。"
+                    lblErrorMsg.Text &= "外设名称已经存在"
+                End If
                 divError.Visible = True
             End If
 
@@ -235,6 +242,7 @@ Namespace Peripherals
                 Return ds.Tables(0).Rows.Count = 0
 
             Catch ex As Exception
+                ValidateErr = ex.Message & vbNewLine & vbNewLine & ex.StackTrace
                 lblErrorMsg.Text &= ex.Message
                 divError.Visible = True
             End Try
