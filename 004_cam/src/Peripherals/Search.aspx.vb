@@ -76,6 +76,7 @@ Namespace Peripherals
                 With dgItems
                     ' The pager is only enabled when there are more rows than fit on one page.
                     .AllowPaging = ds.Tables(0).Rows.Count > .PageSize
+                    If .CurrentPageIndex * .PageSize >= ds.Tables(0).Rows.Count Then .CurrentPageIndex = Math.Max(0, (ds.Tables(0).Rows.Count - 1) \ .PageSize)
                     .DataSource = ds
                     .DataBind()
                 End With
