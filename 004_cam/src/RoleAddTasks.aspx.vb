@@ -209,6 +209,7 @@ Public Class RoleAddTasks
         Dim sMail As String
         Dim TaskID As Integer
         Dim LogCategory As SysLogCategory
+        Dim Failed As Boolean = False
 
         ModLog = "授权以下权限予职务 '" & lblRole.Text & "' " & _
                  ControlChars.NewLine & ControlChars.NewLine
@@ -228,10 +229,11 @@ Public Class RoleAddTasks
                 sMail += dgItem.Cells(2).Text & "<br>"
                 If Grant(TaskID, ErrMsg) Then
                     ModLog += "成功。"
-                    LogCategory = SysLogCategory.Modification
+                    If Not Failed Then LogCategory = SysLogCategory.Modification
                 Else
                     ModLog += "失败。"
                     LogCategory = SysLogCategory.Error
+                    Failed = True
                 End If
                 ModLog += ControlChars.NewLine
             End If
@@ -241,8 +243,8 @@ Public Class RoleAddTasks
             ModLog += ErrMsg
         End If
 
-        ' The category comes from the last ticked task only. With nothing ticked, it is the enum's
-        ' zero value.
+        ' The category is Error if any ticked task failed, otherwise Modification. With nothing
+        ' ticked, it is the enum's zero value.
         objHelp.AddSysLog(ModLog, LogCategory, UserName)
 
         ' sMail holds the ticked task names, one per HTML line. SendMail checks the config flag
