@@ -94,6 +94,11 @@ Public Class Edit
                 LogMsg &= vbCrLf & vbCrLf
                 LogMsg &= ErrMsg
             End If
+        ElseIf divError.Visible Then
+            LogCategory = SysLogCategory.Error
+            LogMsg &= "失败"
+            LogMsg &= vbCrLf & vbCrLf
+            LogMsg &= lblErrorMsg.Text
         Else
             LogCategory = SysLogCategory.Error
             LogMsg &= "失败。地点名称 "
