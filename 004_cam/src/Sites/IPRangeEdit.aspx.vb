@@ -69,6 +69,7 @@ Public Class IPRangeEdit
         ' Permission is checked again on every save. Hiding the button on first load does not stop
         ' a postback.
         If Not Secure() Then Exit Sub
+        If Not Page.IsValid Then Exit Sub
 
         ' An empty octet ends the save with no message and no log entry.
         If txtIP1.Text.Trim = "" Then Exit Sub
@@ -100,8 +101,8 @@ Public Class IPRangeEdit
         Dim Severity As SysLogCategory
         Dim ErrMsg As String
 
-        ' ValidateName returns False when its query throws, because its Catch sets no value. That
-        ' case is then logged here as an existing range.
+        ' ValidateName returns False when its query throws, because its Catch sets no value. Its
+        ' Catch also shows the error panel, which tells that case apart from an existing range.
         If Me.ValidateName = True Then
             If Me.Save(ErrMsg) = True Then
                 chkClose.Checked = True
@@ -114,6 +115,11 @@ Public Class IPRangeEdit
                 ActivityLogMessage = ActivityLogMessage & vbCrLf
                 ActivityLogMessage = ActivityLogMessage & ErrMsg
             End If
+        ElseIf divError.Visible Then
+            Severity = SysLogCategory.Error
+            ActivityLogMessage = ActivityLogMessage & "失败"
+            ActivityLogMessage = ActivityLogMessage & vbCrLf
+            ActivityLogMessage = ActivityLogMessage & lblErrorMsg.Text
         Else
             Severity = SysLogCategory.Error
             ActivityLogMessage = ActivityLogMessage & "失败。IP范围 "
@@ -125,8 +131,8 @@ Public Class IPRangeEdit
             lblErrorMsg.Text = lblErrorMsg.Text & "IP范围已经存在"
             divError.Visible = True
         End If
-        ' Exactly one log entry is written per save attempt that passes the permission and
-        ' empty-field checks. Its severity follows the outcome.
+        ' Exactly one log entry is written per save attempt that passes the permission, validation
+        ' and empty-field checks. Its severity follows the outcome.
         objHelp.AddSysLog(ActivityLogMessage, Severity, UserName)
     End Sub
     Private Sub GetSite()
