@@ -106,7 +106,9 @@ Namespace Software
 			strSQL &= "DeptID = " & CStr(DeptID) & " AND "
 			strSQL &= "GroupID = " & lblID.Text
 
-			Return objHelp.Execute(strSQL)
+			Dim cmd As New SqlCommand(strSQL, con, trn)
+			cmd.ExecuteNonQuery()
+			Return True
 		End Function
 
 		Private Function Insert(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Short, ByVal CAL As Short) As Boolean
@@ -119,7 +121,9 @@ Namespace Software
 			strSQL &= CStr(CAL)
 			strSQL &= ")"
 
-			Return objHelp.Execute(strSQL)
+			Dim cmd As New SqlCommand(strSQL, con, trn)
+			cmd.ExecuteNonQuery()
+			Return True
 		End Function
 
 		Private Function Update(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Short, ByVal CAL As Short) As Boolean
@@ -129,7 +133,9 @@ Namespace Software
 			strSQL &= "DeptID = " & CStr(DeptID) & " AND "
 			strSQL &= "GroupID = " & lblID.Text
 
-			Return objHelp.Execute(strSQL)
+			Dim cmd As New SqlCommand(strSQL, con, trn)
+			cmd.ExecuteNonQuery()
+			Return True
 		End Function
 
 		Private Function ValidateCAL() As Boolean
@@ -142,7 +148,10 @@ Namespace Software
 				If txtCAL.Text <> "" Then
 					' Blank boxes add nothing. For example, 10 and 5 against a group total of 12
 					' gives 15, which is more than 12, so the save is refused.
-					intTextBoxValue = intTextBoxValue + Int32.Parse(txtCAL.Text)
+					Try
+						intTextBoxValue = intTextBoxValue + Int32.Parse(txtCAL.Text)
+					Catch ex As FormatException
+					End Try
 				End If
 			Next
 
@@ -258,7 +267,7 @@ Namespace Software
 			objHelp = New Helper
 			UserName = Request.ServerVariables("REMOTE_USER")
 			If Not Page.IsPostBack Then
-				If (Not CLng(Request.QueryString("id"))) <> 0 Then
+				If Request.QueryString("id") <> "" Then
 					If IsNumeric(Request.QueryString("id")) Then
 						' The id is kept in the label across postbacks, and every query and write
 						' on this page reads the group from it.
