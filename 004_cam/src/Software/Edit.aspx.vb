@@ -127,6 +127,10 @@ Public Class Edit
                 EventType = SysLogCategory.Error
                 LogMsg &= "失败" & vbCrLf & vbCrLf & ErrMsg
             End If
+        ElseIf divError.Visible Then
+            ' ValidateName shows the error and returns False when the query itself fails.
+            EventType = SysLogCategory.Error
+            LogMsg &= "失败" & vbCrLf & vbCrLf & lblErrorMsg.Text
         Else
             EventType = SysLogCategory.Error
             LogMsg &= "失败。软件名称 "
