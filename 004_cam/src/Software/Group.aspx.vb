@@ -149,8 +149,8 @@ Public Class GroupEdit
                 strLog += System.Environment.NewLine()
 
                 ' ValidateName and Save return False if they hit an exception, since nothing is
-                ' assigned before the Catch. A lookup error is therefore logged as a duplicate
-                ' name.
+                ' assigned before the Catch. A lookup error shows divError and is logged with its
+                ' message rather than as a duplicate name.
                 If ValidateName() Then
                     If Save(strErrMsg) Then
                         chkClose.Checked = True
@@ -162,6 +162,11 @@ Public Class GroupEdit
                         strLog += System.Environment.NewLine() & System.Environment.NewLine()
                         strLog += strErrMsg
                     End If
+                ElseIf divError.Visible Then
+                    Category = SysLogCategory.Error
+                    strLog += "失败"
+                    strLog += System.Environment.NewLine() & System.Environment.NewLine()
+                    strLog += lblErrMsg.Text
                 Else
                     Category = SysLogCategory.Error
                     strLog += "失败。软件群组名称"
@@ -169,12 +174,14 @@ Public Class GroupEdit
                     lblErrMsg.Text &= "软件群组名称已经存在"
                     divError.Visible = True
                 End If
-                ' This logs every attempt, including failures. The SendMail call after it also
-                ' runs whether or not the save succeeded.
+                ' This logs every attempt, including failures. The SendMail call after it runs
+                ' only when the save succeeded.
                 objHelp.AddSysLog(strLog, Category, UserName)
 
                 'Send Alert in-case config on
-                SendMail()
+                If Category = SysLogCategory.Modification Then
+                    SendMail()
+                End If
             End If
         End If
     End Sub
