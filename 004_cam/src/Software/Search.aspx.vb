@@ -184,6 +184,8 @@ Public Class Search
 
         objHelp.AddSysLog(Msg, LogCat, UserName)
 
+        If LogCat <> SysLogCategory.Modification Then Exit Sub
+
         If IsAuthorized Then
             SendMail(nNames, "允许")
         Else
@@ -334,6 +336,7 @@ Public Class Search
         If Delete(nIDs, ErrMsg) Then
             Msg = Msg & "成功"
             LogCat = SysLogCategory.Modification
+            If dgItems.CurrentPageIndex > 0 AndAlso nIDs.Split(","c).Length = dgItems.Items.Count Then dgItems.CurrentPageIndex -= 1
             BindGrid()
         Else
             LogCat = SysLogCategory.Error
@@ -835,6 +838,7 @@ Public Class Search
         lblErrorMsg.Text = String.Empty
         divError.Visible = False
         lblSoftwareID.Text = 0
+        lblGroupID.Text = 0
         dgItems.CurrentPageIndex = 0
         BindGrid()
     End Sub
