@@ -103,7 +103,8 @@ Public Class DeptCAL
         sSQL &= "DeptID = " & DeptID & " AND "
         sSQL &= "SoftwareID = " & GetSoftwareID()
 
-        Return objHelp.Execute(sSQL)
+        Dim cmd As New SqlCommand(sSQL, con, trn)
+        Return cmd.ExecuteNonQuery() >= 0
     End Function
 
     Private Function Insert(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Int16, ByVal CAL As Int16) As Boolean
@@ -116,7 +117,8 @@ Public Class DeptCAL
         sSQL &= CAL
         sSQL &= ")"
 
-        Return objHelp.Execute(sSQL)
+        Dim cmd As New SqlCommand(sSQL, con, trn)
+        Return cmd.ExecuteNonQuery() >= 0
     End Function
 
     Private Function Update(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Int16, ByVal CAL As Int16) As Boolean
@@ -126,7 +128,8 @@ Public Class DeptCAL
         sSQL &= "DeptID = " & DeptID & " AND "
         sSQL &= "SoftwareID = " & GetSoftwareID()
 
-        Return objHelp.Execute(sSQL)
+        Dim cmd As New SqlCommand(sSQL, con, trn)
+        Return cmd.ExecuteNonQuery() >= 0
     End Function
 
     Private Function ValidateCAL() As Boolean
@@ -142,7 +145,10 @@ Public Class DeptCAL
             txtCAL = CType(dgi.Cells(1).FindControl("txtCAL"), TextBox)
             If txtCAL.Text <> "" Then
                 'Just get the sum
-                iAlloc += Integer.Parse(txtCAL.Text)
+                Try
+                    iAlloc += Integer.Parse(txtCAL.Text)
+                Catch ex As FormatException
+                End Try
             End If
         Next
 
@@ -271,7 +277,7 @@ Public Class DeptCAL
 
         If Not Page.IsPostBack Then
             'Get software id and display
-            If Not Request.QueryString("id") Then
+            If Not Request.QueryString("id") Is Nothing Then
                 If IsNumeric(Request.QueryString("id")) Then
                     lblID.Text = Request.QueryString("id")
                     BindSoftware()
