@@ -359,7 +359,7 @@ Public Class SysConfig
 			Me.lblErrorMsg.Text = "修改在计算机显示的使用者设定被拒绝"
 			Me.divError.Visible = True
 
-			Me.rdoComputerLookup.Visible = False
+			Me.rdoComputerShowOwnerName.Visible = False
 
 			Dim Message As String = "修改在计算机显示的使用者设定被拒绝。"
 			objHelp.AddSysLog(Message, SysLogCategory.Security, UserName)
@@ -410,7 +410,7 @@ Public Class SysConfig
 			Me.lblErrorMsg.Text = "Modify Hide Windows security update and patch from computer option permission denied"
 			Me.divError.Visible = True
 
-			Me.rdoComputerLookup.Visible = False
+			Me.rdoHidePatch.Visible = False
 
 			Dim Message As String = "User attempts to modify Hide Windows security update and patch from computer option failed due to permission denied."
 			objHelp.AddSysLog(Message, SysLogCategory.Security, UserName)
@@ -476,7 +476,7 @@ Public Class SysConfig
 			Me.lblErrorMsg.Text = "修改显示计算机纪录脚注被拒绝"
 			Me.divError.Visible = True
 
-			Me.rdoComputerLookup.Visible = False
+			Me.rdoShowComputerFootNote.Visible = False
 
 			Dim Message As String = "修改显示计算机纪录脚注被拒绝。"
 			objHelp.AddSysLog(Message, SysLogCategory.Security, UserName)
@@ -573,7 +573,7 @@ Public Class SysConfig
 			Me.lblErrorMsg.Text = "修改计算机纪录脚注被拒绝"
 			Me.divError.Visible = True
 
-			Me.rdoComputerLookup.Visible = False
+			Me.txtFootNote.Visible = False
 
 			Dim Message As String = "修改计算机纪录脚注被拒绝。"
 			objHelp.AddSysLog(Message, SysLogCategory.Security, UserName)
