@@ -158,6 +158,7 @@ Public Class Tasks
      Private Sub DeleteClick()
 
          Dim chkBox As CheckBox
+         If dgTasks.SelectedItem Is Nothing Then Exit Sub
          Dim lnkButton As LinkButton = CType(CType(dgTasks.SelectedItem, TableRow).Cells(1).Controls(0), LinkButton)
          Dim ID As Integer
          Dim item As DataGridItem
