@@ -43,6 +43,7 @@ Public Class UserEdit
 
   Private objHelp As Helper
   Private UserName As String
+  Private ValidateError As String
 
   Private Sub AddAttributes()
 
@@ -176,6 +177,10 @@ Public Class UserEdit
         s = SysLogCategory.Error
         strMsg &= "失败。" & vbCrLf & vbCrLf & strErrorMessage
       End If
+
+    ElseIf ValidateError <> "" Then
+      s = SysLogCategory.Error
+      strMsg &= "失败。" & vbCrLf & vbCrLf & ValidateError
 
     Else
       s = SysLogCategory.Error
@@ -343,6 +348,7 @@ Public Class UserEdit
 
     Catch e As Exception
 
+      ValidateError = e.Message & vbCrLf & vbCrLf & e.StackTrace
       lblErrorMsg.Text &= e.Message
       divError.Visible = True
 
