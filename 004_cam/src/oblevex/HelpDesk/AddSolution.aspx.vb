@@ -63,6 +63,7 @@ Public Class AddSolution
 	Private Sub cmdSave_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdSave.Click
 		Dim chk As CheckBox
 		Dim strErrMsg As String = ""
+		Dim blnFailed As Boolean = False
 		lblErrorMsg.Text = ""
 		divError.Visible = False
 
@@ -80,7 +81,8 @@ Public Class AddSolution
 				If Save(intSubCatID, strErrMsg) Then
 					strMsgText &= " 成功"
 				Else
-					strMsgText &= " 失败" & vbCrLf & strErrMsg
+					strMsgText &= " 失败"
+					blnFailed = True
 				End If
 				strMsgText &= vbCrLf
 
@@ -92,7 +94,7 @@ Public Class AddSolution
 
 		objHelp.AddSysLog(strMsgText, SysLogCategory.Modification, UserName)
 
-		chkClose.Checked = True
+		chkClose.Checked = Not blnFailed
 	End Sub
 
 	Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
