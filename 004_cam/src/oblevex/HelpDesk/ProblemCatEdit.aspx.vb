@@ -19,6 +19,7 @@ Namespace Global.oblevex.HelpDesk
 
         Private objHelp As Helper
         Private UserName As String
+        Private sNameCheckError As String
 
         <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
 
@@ -90,6 +91,10 @@ Namespace Global.oblevex.HelpDesk
                     sMsg &= "修改问题种类记录失败。"
                     sMsg &= vbNewLine & vbNewLine & sError
                 End If
+            ElseIf Not sNameCheckError Is Nothing Then
+                oCategory = SysLogCategory.Error
+                sMsg &= "修改问题种类记录失败。"
+                sMsg &= vbNewLine & vbNewLine & sNameCheckError
             Else
                 oCategory = SysLogCategory.Error
                 sMsg &= "修改问题种类失败。问题种类名称" & _
@@ -193,6 +198,7 @@ Namespace Global.oblevex.HelpDesk
                 ds = objHelp.GetDataSet(sSQL)
                 Return (ds.Tables(0).Rows.Count = 0)
             Catch ex As Exception
+                sNameCheckError = ex.Message & vbNewLine & vbNewLine & ex.StackTrace
                 lblErrorMsg.Text &= ex.Message
                 divError.Visible = True
             End Try
