@@ -121,10 +121,15 @@ Namespace Global.oblevex.HelpDesk
                 End If
             Else
                 oCategory = SysLogCategory.Error
-                sMsg &= "修改问题失败。问题名称" & _
-                    "'" & txtName.Text & "' 已经存在。"
-                lblErrorMsg.Text &= "问题名称已经存在。"
-                divError.Visible = True
+                If divError.Visible Then
+                    sMsg &= "修改问题记录失败。"
+                    sMsg &= vbNewLine & vbNewLine & lblErrorMsg.Text
+                Else
+                    sMsg &= "修改问题失败。问题名称" & _
+                        "'" & txtName.Text & "' 已经存在。"
+                    lblErrorMsg.Text &= "问题名称已经存在。"
+                    divError.Visible = True
+                End If
             End If
 
             '-- log
