@@ -204,7 +204,7 @@ Namespace Global.oblevex.Software
                 Dim sql As String = "INSERT INTO SoftwareGroups (GroupID, GroupName, CAL, Approved) "
                 sql &= "VALUES (" & newID & ", "
                 ' Single quotes are doubled for the SQL literal, for example it's becomes it''s.
-                sql &= "'" & txtGroupName.Text.Trim.Replace("'", "''") & "', "
+                sql &= "N'" & txtGroupName.Text.Trim.Replace("'", "''") & "', "
                 ' CInt throws on non-numeric licence text, which ends in the catch and a return of
                 ' 0.
                 sql &= CInt(txtCAL.Text) & ", "
