@@ -80,8 +80,10 @@ Public Class GroupSearch
             If ErrMsg <> "" Then LogMsg &= ErrMsg
             objHelp.AddSysLog(LogMsg, LogType, UserName)
 
-            ' The alert goes out whether the update succeeded or failed.
-            If IsAuthorized Then Call SendMail(sName, "允许") Else Call SendMail(sName, "不允许")
+            ' The alert goes out only when the update succeeded.
+            If LogType = SysLogCategory.Modification Then
+                If IsAuthorized Then Call SendMail(sName, "允许") Else Call SendMail(sName, "不允许")
+            End If
         End If
     End Sub
 
@@ -226,6 +228,7 @@ Public Class GroupSearch
         nID = GetIDs(True)
         If nID <> "" Then
             LogMsg = "删除以下软件群组"
+            Dim sName As String = GetNames()
             Dim LogType As SysLogCategory
             If Delete(nID, ErrMsg) Then
                 LogMsg &= "成功"
@@ -237,7 +240,7 @@ Public Class GroupSearch
             End If
 
             LogMsg &= vbCrLf & vbCrLf
-            LogMsg &= GetNames()
+            LogMsg &= sName
             LogMsg &= vbCrLf & vbCrLf
 
             If ErrMsg <> "" Then LogMsg &= ErrMsg
