@@ -311,11 +311,11 @@ Public Class RoleMembers
             chk = CType(dgi.Cells(0).Controls(1), CheckBox)
             intUserID = CInt(dgItems.DataKeys.Item(dgi.ItemIndex))
             If chk.Checked = True Then
-                strUserIDs &= dgi.Cells(1).Text & vbCrLf
                 strLog &= dgi.Cells(1).Text & " --> "
                 ' Each user gets a separate insert. A failure does not stop the others, but it
                 ' turns the whole log entry into an Error, and all messages collect in strErr.
                 If Save(CStr(intUserID), strErr) Then
+                    strUserIDs &= dgi.Cells(1).Text & vbCrLf
                     strLog &= "成功。"
                 Else
                     strLog &= "失败。"
@@ -331,7 +331,9 @@ Public Class RoleMembers
         End If
         ' A single log entry covers the whole batch, with one line and result per selected user.
         objHelp.AddSysLog(strLog, sc, UserName)
-        SendMail(strUserIDs, "新增")
+        If strUserIDs <> "" Then
+            SendMail(strUserIDs, "新增")
+        End If
 
         ' The redirect reloads the member list with a plain GET. It leaves add mode, and a browser
         ' refresh will not resend the inserts.
