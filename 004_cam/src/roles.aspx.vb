@@ -182,10 +182,10 @@ Public Class Roles
             ' After the rebind the old selection may now lie past the last row, so it is clamped
             ' to the last row. With no selection, RoleID 0 is written so that CInt in
             ' BindPermissions still parses.
+            If dgItems.SelectedIndex > dgItems.Items.Count - 1 Then dgItems.SelectedIndex = dgItems.Items.Count - 1
             If dgItems.SelectedIndex < 0 Then
                 lblRoleID.Text = 0
             Else
-                If dgItems.SelectedIndex > dgItems.Items.Count - 1 Then dgItems.SelectedIndex = dgItems.Items.Count - 1
                 lblRoleID.Text = dgItems.DataKeys(dgItems.SelectedIndex)
             End If
             BindPermissions()
@@ -350,9 +350,12 @@ Public Class Roles
 
                 ToggleActionTable()
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 
