@@ -71,7 +71,7 @@ Public Class UserRoles
             ' memberships are matched. Roles the user lacks come back with a null RoleID. Moving
             ' that test into WHERE would return no rows.
             s &= "FROM Roles LEFT OUTER JOIN RoleMembers ON Roles.RoleID = RoleMembers.RoleID "
-            s &= "AND RoleMembers.MemberID = " & UserIDLiteral()
+            s &= "AND RoleMembers.MemberID = " & UserIDLiteral() & " "
             s &= "WHERE RoleMembers.RoleID IS NULL "
 
             dgItems.DataSource = objHelp.GetDataSet(s)
@@ -313,12 +313,12 @@ Public Class UserRoles
             Dim id As Integer = CType(dgItems.DataKeys(dgi.ItemIndex), Integer)
 
             If chk.Checked Then
-                sNames &= dgi.Cells(1).Text & vbNewLine
                 sSuccess &= dgi.Cells(1).Text & " --> "
 
                 ' Each role is inserted separately. A single failure marks the whole log entry as
                 ' Error, while the other inserts still run.
                 If Save(id, sErrMsg) Then
+                    sNames &= dgi.Cells(1).Text & vbNewLine
                     sSuccess &= "成功。"
                 Else
                     sSuccess &= "失败。"
@@ -334,7 +334,7 @@ Public Class UserRoles
         objHelp.AddSysLog(sSuccess, lvType, UserName)
 
         'email to administrator if this has been set
-        SendMail(sNames, "新增")
+        If sNames <> "" Then SendMail(sNames, "新增")
 
         ' The redirect reloads the page as a first request. This reruns Secure and shows the
         ' user's current roles.
