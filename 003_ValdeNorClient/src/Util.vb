@@ -6,8 +6,8 @@ Module Util
     Friend Const EventLogName As String = "Application"
 
     ''' <summary>
-    ''' Reading creates the key if it is missing. Any failure returns "", which callers treat as not
-    ''' set.
+    ''' The key is opened read-only, so a user without administrator rights can read it. A missing
+    ''' key or any failure returns "", which callers treat as not set.
     ''' </summary>
     Public Function GetRegValue(ByVal ConfigOption As Config) As String
         Try
@@ -15,10 +15,11 @@ Module Util
             Dim skey As RegistryKey
             Dim ckey As RegistryKey
             ikey = Registry.LocalMachine
-            skey = ikey.OpenSubKey("Software", True)
-            ckey = skey.OpenSubKey(AppName, True)
+            skey = ikey.OpenSubKey("Software")
+            ckey = skey.OpenSubKey(AppName)
             If ckey Is Nothing Then
-                ckey = skey.CreateSubKey(AppName)
+                skey.Close()
+                Return ""
             End If
             Dim strServer As String = CStr(ckey.GetValue(CStr(ConfigOption), ""))
             ckey.Close()
