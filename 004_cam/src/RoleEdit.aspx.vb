@@ -92,8 +92,8 @@ Public Class RoleEdit
         Log += ControlChars.NewLine
 
         ' The duplicate check runs before Save, so nothing is written for a taken name.
-        ' ValidateName also returns False on a query error, and that case is reported as a
-        ' duplicate.
+        ' ValidateName also returns False on a query error; its error panel then tells that case
+        ' apart from a duplicate.
         If ValidateName() Then
             If Save(ErrMsg) Then
                 chkClose.Checked = True
@@ -105,6 +105,10 @@ Public Class RoleEdit
                 Log += ControlChars.NewLine & ControlChars.NewLine
                 Log += ErrMsg
             End If
+        ElseIf divError.Visible Then
+            UL = SysLogCategory.Error
+            Log += "失败。"
+            Log += ControlChars.NewLine & ControlChars.NewLine & lblErrorMsg.Text
         Else
             UL = SysLogCategory.Error
             Log += "失败。职务名称 "

@@ -110,6 +110,10 @@ Namespace HelpDesk
                     strSubject += vbCrLf & vbCrLf
                     strSubject += ErrMsg
                 End If
+            ElseIf divError.Visible Then
+                strLog = SysLogCategory.Error
+                strSubject += "修改服务记录状态失败。"
+                strSubject += vbCrLf & vbCrLf & lblErrorMsg.Text
             Else
                 strLog = SysLogCategory.Error
                 strSubject += "修改服务记录状态失败。状态名称 "
@@ -223,8 +227,8 @@ Namespace HelpDesk
                 SQL += "StatusID <> " & lblStatusID.Text
                 ds = objHelp.GetDataSet(SQL)
 
-                ' A failed query also returns False, and cmdSave_Click reports that as an existing
-                ' name.
+                ' A failed query also returns False, and shows the error panel, which cmdSave_Click
+                ' tells apart from an existing name.
                 ValidateName = (ds.Tables(0).Rows.Count = 0)
             Catch ex As Exception
                 lblErrorMsg.Text &= ex.Message

@@ -103,6 +103,10 @@ Namespace MachineTypes
                     sLogMsg &= vbNewLine & vbNewLine
                     sLogMsg &= ErrMsg
                 End If
+            ElseIf divError.Visible Then
+                nCat = SysLogCategory.Error
+                sLogMsg &= "失败"
+                sLogMsg &= vbNewLine & vbNewLine & lblErrorMsg.Text
             Else
                 nCat = SysLogCategory.Error
                 sLogMsg &= "修改计算机类型失败。计算机类型名称"
@@ -219,8 +223,8 @@ Namespace MachineTypes
                 sSQL &= "TypeID <> " & lblTypeID.Text
                 ds = objHelp.GetDataSet(sSQL)
 
-                ' An exception leaves this False, so nothing is saved and the caller logs the name
-                ' as already existing.
+                ' An exception leaves this False and shows the error panel, so nothing is saved
+                ' and the caller logs the error.
                 ValidateName = ds.Tables(0).Rows.Count = 0
             Catch Ex As Exception
                 lblErrorMsg.Text &= Ex.Message

@@ -98,8 +98,8 @@ Namespace Peripherals
             End If
             Log &= vbNewLine
 
-            ' ValidateName also returns False if its query throws, which takes the duplicate-name
-            ' branch.
+            ' ValidateName also returns False if its query throws; its error panel then tells that
+            ' case apart from a duplicate name.
             If ValidateName() Then
                 If Save(BrandID, ErrMsg) Then
                     If CType(txtBrandID.Text, Double) = 0 Then
@@ -116,6 +116,10 @@ Namespace Peripherals
                     Log &= vbNewLine & vbNewLine
                     Log &= ErrMsg
                 End If
+            ElseIf divError.Visible Then
+                Category = SysLogCategory.Error
+                Log &= "失败"
+                Log &= vbNewLine & vbNewLine & lblErrorMsg.Text
             Else
                 Category = SysLogCategory.Error
                 Log &= "失败。品牌名称 "
