@@ -522,9 +522,12 @@ Public Class SysConfig
 				End If
 			End If
 
+		Catch ex As System.Threading.ThreadAbortException
+			Throw
 		Catch ex As Exception
 			Me.lblErrorMsg.Text &= ex.Message
 			Me.divError.Visible = True
+			Response.Redirect("../default.aspx")
 		End Try
 
 	End Sub

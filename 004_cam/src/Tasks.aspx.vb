@@ -318,9 +318,12 @@ Public Class Tasks
                  End If
              End If
 
+         Catch theException As System.Threading.ThreadAbortException
+             Throw
          Catch theException As Exception
              lblErrorMsg.Text += theException.Message
              divError.Visible = True
+             Response.Redirect("../default.aspx")
 
          End Try
 

@@ -200,9 +200,12 @@ Public Class Users
                 dgItems.Columns(0).Visible = trDel.Visible
                 ToggleActionTable()
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
     Private Sub ToggleActionTable()

@@ -355,9 +355,12 @@ Public Class RoleMembers
                 cmdSave.Visible = cmdAddUsers.Visible
                 dgItems.Columns(0).Visible = cmdAddUsers.Visible
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text = lblErrorMsg.Text & ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 

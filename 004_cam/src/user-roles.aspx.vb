@@ -354,9 +354,12 @@ Public Class UserRoles
                 cmdSave.Visible = cmdAddRoles.Visible
                 dgItems.Columns(0).Visible = cmdAddRoles.Visible
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 

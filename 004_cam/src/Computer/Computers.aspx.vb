@@ -1387,9 +1387,12 @@ Public Class Computers
                 cmdRemoveSoftware.Visible = objSecurity.GetPermission(Task.ComputerSoftwareDelete)
                 dgSoftware.Columns(0).Visible = (cmdAuthorize.Visible Or cmdRemoveSoftware.Visible)
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 

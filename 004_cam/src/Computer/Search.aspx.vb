@@ -254,9 +254,12 @@ Namespace Computer
                     'acc
                     Me.trAcc.Visible = objSecurity.GetPermission(Task.PeripheralAdd)
                 End If
+            Catch ex As System.Threading.ThreadAbortException
+                Throw
             Catch ex As Exception
                 Me.lblErrorMsg.Text &= ex.Message
                 Me.divError.Visible = True
+                Response.Redirect("../default.aspx")
             End Try
         End Sub
 

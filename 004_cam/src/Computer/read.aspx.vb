@@ -1123,9 +1123,12 @@ Public Class Read
                 dgSoftware.Columns(0).Visible = cmdAuthorize.Visible
             End If
 
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
 
         End Try
 

@@ -215,9 +215,12 @@ Public Class Status
                 dgItems.Columns(0).Visible = trDel.Visible
                 ToggleActionTable()
             End If
+        Catch Exp As System.Threading.ThreadAbortException
+            Throw
         Catch Exp As Exception
             lblErrorMsg.Text &= Exp.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 

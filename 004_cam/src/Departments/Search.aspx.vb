@@ -248,9 +248,12 @@ Public Class Search
 
                 ToggleActionTable()
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text += ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 

@@ -374,9 +374,12 @@ Public Class Problems
                     hlyColumn.DataNavigateUrlFormatString = ""
                 End If
             End If
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../../default.aspx")
         End Try
     End Sub
 

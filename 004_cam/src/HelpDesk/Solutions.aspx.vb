@@ -332,9 +332,8 @@ Namespace HelpDesk
             Try
                 objSecure = New Security
                 If objSecure.IsExpired Then
-                    ' Redirect ends the request by raising ThreadAbortException. The Catch below
-                    ' sees it, and the abort is raised again when the Catch ends, so the page is
-                    ' not rendered.
+                    ' Redirect ends the request by raising ThreadAbortException, which the first
+                    ' Catch below passes on, so the page is not rendered.
                     Response.Redirect("../../expired.aspx")
                 Else
                     trNew.Visible = objSecure.GetPermission(Task.SolutionCatAdd)
@@ -354,9 +353,12 @@ Namespace HelpDesk
                         colTemp.DataNavigateUrlFormatString = ""
                     End If
                 End If
+            Catch exp As System.Threading.ThreadAbortException
+                Throw
             Catch exp As Exception
                 lblErrorMsg.Text &= exp.Message
                 divError.Visible = True
+                Response.Redirect("../../default.aspx")
             End Try
         End Sub
 

@@ -248,9 +248,12 @@ Namespace HelpDesk
             DataGridColumn.DataNavigateUrlFormatString = ""
           End If
         End If
+      Catch exp As System.Threading.ThreadAbortException
+        Throw
       Catch exp As Exception
         lblErrorMsg.Text &= exp.Message
         divError.Visible = True
+        Response.Redirect("../../default.aspx")
       End Try
     End Sub
 

@@ -254,9 +254,12 @@ Namespace HelpDesk
                         hcName.DataNavigateUrlFormatString = ""
                     End If
                 End If
+            Catch ex As System.Threading.ThreadAbortException
+                Throw
             Catch ex As Exception
                 lblErrorMsg.Text += ex.Message
                 divError.Visible = True
+                Response.Redirect("../../default.aspx")
             End Try
         End Sub
 

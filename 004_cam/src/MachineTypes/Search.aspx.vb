@@ -287,9 +287,12 @@ Namespace MachineTypes
 
                     ToggleActionTable()
                 End If
+            Catch Ex As System.Threading.ThreadAbortException
+                Throw
             Catch Ex As Exception
                 lblErrorMsg.Text &= Ex.Message
                 divError.Visible = True
+                Response.Redirect("../default.aspx")
             End Try
         End Sub
 

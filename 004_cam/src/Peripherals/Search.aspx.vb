@@ -293,9 +293,12 @@ Namespace Peripherals
                     trDel.Visible = s.GetPermission(Task.PeripheralDelete)
                     dgItems.Columns(0).Visible = trDel.Visible
                 End If
+            Catch ex As System.Threading.ThreadAbortException
+                Throw
             Catch ex As Exception
                 lblErrorMsg.Text &= ex.Message
                 divError.Visible = True
+                Response.Redirect("../default.aspx")
             End Try
         End Sub
 

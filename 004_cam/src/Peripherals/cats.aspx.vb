@@ -281,9 +281,12 @@ Namespace Peripherals
                     dgItems.Columns(0).Visible = trDel.Visible
                     ToggleActionTable()
                 End If
+            Catch ex As System.Threading.ThreadAbortException
+                Throw
             Catch ex As Exception
                 lblErrorMsg.Text &= ex.Message
                 divError.Visible = True
+                Response.Redirect("../default.aspx")
             End Try
         End Sub
 

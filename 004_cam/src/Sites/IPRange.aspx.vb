@@ -208,9 +208,12 @@ Public Class IPRange
             lblSepDel.Visible = cmdDelete.Visible
             dgItems.Columns(0).Visible = cmdDelete.Visible
 
+        Catch ex As System.Threading.ThreadAbortException
+            Throw
         Catch ex As Exception
             lblErrorMsg.Text &= ex.Message
             divError.Visible = True
+            Response.Redirect("../default.aspx")
         End Try
     End Sub
 
