@@ -91,7 +91,7 @@ Namespace Web
     End Module
 
     ''' <summary>
-    ''' Log-in, users, roles and tasks (issue 4), used over HTTP as their users do: the list pages, then
+    ''' Log-in, users, roles and tasks, used over HTTP as their users do: the list pages, then
     ''' the popups they open (the popup's save and the list's reload are separate requests here).
     ''' </summary>
     <TestFixture()> _

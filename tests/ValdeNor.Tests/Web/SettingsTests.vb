@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Namespace Web
 
     ''' <summary>
-    ''' Mail and system settings, the IP filter, licences and the system log (issue 4), used over HTTP
+    ''' Mail and system settings, the IP filter, licences and the system log, used over HTTP
     ''' as the administrator does. Settings changed here are put back as they were.
     ''' </summary>
     <TestFixture()> _
