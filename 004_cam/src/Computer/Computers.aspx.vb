@@ -431,7 +431,7 @@ Public Class Computers
             strSQL = "select DiskID, Model, Interface, "
             strSQL &= "CASE "
             strSQL &= "WHEN (SELECT SUM(Capacity) FROM Partitions WHERE DiskID = Disks.DiskID) > Capacity THEN "
-            strSQL &= "(SELECT SUM(Capacity) FROM Partitions WHERE DiskID = Disks.DiskID) / (1024 * 1024) "
+            strSQL &= "(SELECT SUM(Capacity) FROM Partitions WHERE DiskID = Disks.DiskID) / (CASE WHEN Capacity < (1024 * 1024 * 1024) THEN (1024 * 1024) ELSE (1024 * 1024 * 1024) END) "
             strSQL &= "ELSE "
             strSQL &= "CASE "
             strSQL &= "WHEN Capacity < (1024 * 1024 * 1024) THEN "
