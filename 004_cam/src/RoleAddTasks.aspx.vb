@@ -226,9 +226,9 @@ Public Class RoleAddTasks
             TaskID = dgItems.DataKeys(dgItem.ItemIndex)
             If ChkBox.Checked Then
                 ModLog += dgItem.Cells(2).Text & " --> "
-                sMail += dgItem.Cells(2).Text & "<br>"
                 If Grant(TaskID, ErrMsg) Then
                     ModLog += "成功。"
+                    sMail += dgItem.Cells(2).Text & "<br>"
                     If Not Failed Then LogCategory = SysLogCategory.Modification
                 Else
                     ModLog += "失败。"
@@ -247,9 +247,9 @@ Public Class RoleAddTasks
         ' ticked, it is the enum's zero value.
         objHelp.AddSysLog(ModLog, LogCategory, UserName)
 
-        ' sMail holds the ticked task names, one per HTML line. SendMail checks the config flag
+        ' sMail holds the granted task names, one per HTML line. SendMail checks the config flag
         ' itself.
-        SendMail(sMail)
+        If sMail <> "" Then SendMail(sMail)
 
         ' Ticked only when neither Grant nor SendMail wrote to lblErrorMsg.
         chkClose.Checked = (lblErrorMsg.Text = "")

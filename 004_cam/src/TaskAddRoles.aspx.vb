@@ -146,6 +146,7 @@ Public Class TaskAddRoles
         Dim BogType As SysLogCategory
         Dim dgItem As DataGridItem
         Dim intBudgetID As Integer
+        Dim Failed As Boolean = False
         lblErrorMsg.Text = ""
         Me.divError.Visible = False
 
@@ -153,14 +154,15 @@ Public Class TaskAddRoles
             chk = dgItem.Cells(0).Controls(1)
             intBudgetID = CInt(dgItems.DataKeys.Item(dgItem.ItemIndex))
             sMsg += dgItem.Cells(1).Text & " --> "
-            sUserName += dgItem.Cells(1).Text & "<br>"
             If chk.Checked Then
                 If Grant(intBudgetID, sError) Then
                     sMsg += "成功。"
-                    BogType = SysLogCategory.Modification
+                    sUserName += dgItem.Cells(1).Text & "<br>"
+                    If Not Failed Then BogType = SysLogCategory.Modification
                 Else
                     sMsg += "失败。"
                     BogType = SysLogCategory.Error
+                    Failed = True
                 End If
             End If
             sMsg += ControlChars.CrLf
@@ -169,7 +171,7 @@ Public Class TaskAddRoles
             sMsg += sError
         End If
         objHelp.AddSysLog(sMsg, BogType, UserName)
-        SendMail(sUserName)
+        If sUserName <> "" Then SendMail(sUserName)
         Me.chkClose.Checked = (Me.lblErrorMsg.Text = "")
     End Sub
 

@@ -206,9 +206,9 @@ Public Class Tasks
                  Msg += ErrMsg
              End If
              objHelp.AddSysLog(Msg, ActionCategory, UserName)
-             ' Mail is sent after both success and failure, and the same role list is used as
-             ' in the log entry.
-             SendMail(RoleName)
+             ' Mail is sent only after a success, and the same role list is used as in the log
+             ' entry.
+             If ActionCategory = SysLogCategory.Modification Then SendMail(RoleName)
          End If
 
      End Sub

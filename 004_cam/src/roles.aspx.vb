@@ -322,8 +322,8 @@ Public Class Roles
             If sErrMsg <> "" Then sMsg &= sErrMsg
             objHelp.AddSysLog(sMsg, SysLogCategory, UserName)
 
-            ' The alert is sent after both the success and the failure branch.
-            SendMail(sName)
+            ' The alert is sent only after a success.
+            If SysLogCategory = SysLogCategory.Modification Then SendMail(sName)
         End If
     End Sub
 
