@@ -68,6 +68,13 @@ Public Class Helper
     Return True
   End Function
 
+  ''' <summary>Runs SQL on an open connection inside its transaction, so a rollback undoes it.</summary>
+  Function Execute(ByVal SQL As String, ByVal Cnn As SqlConnection, ByVal Trn As SqlTransaction) As Boolean
+    Dim Cmd As New SqlCommand(SQL, Cnn, Trn)
+    Cmd.ExecuteNonQuery()
+    Return True
+  End Function
+
   Sub GetComputeRecipients(ByVal ComputerID As Integer, ByRef Recipients As String, ByRef Cc As String)
     Dim ds As DataSet
     Dim dt As DataTable

@@ -106,9 +106,7 @@ Namespace Software
 			strSQL &= "DeptID = " & CStr(DeptID) & " AND "
 			strSQL &= "GroupID = " & lblID.Text
 
-			Dim cmd As New SqlCommand(strSQL, con, trn)
-			cmd.ExecuteNonQuery()
-			Return True
+			Return objHelp.Execute(strSQL, con, trn)
 		End Function
 
 		Private Function Insert(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Short, ByVal CAL As Short) As Boolean
@@ -121,9 +119,7 @@ Namespace Software
 			strSQL &= CStr(CAL)
 			strSQL &= ")"
 
-			Dim cmd As New SqlCommand(strSQL, con, trn)
-			cmd.ExecuteNonQuery()
-			Return True
+			Return objHelp.Execute(strSQL, con, trn)
 		End Function
 
 		Private Function Update(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Short, ByVal CAL As Short) As Boolean
@@ -133,9 +129,7 @@ Namespace Software
 			strSQL &= "DeptID = " & CStr(DeptID) & " AND "
 			strSQL &= "GroupID = " & lblID.Text
 
-			Dim cmd As New SqlCommand(strSQL, con, trn)
-			cmd.ExecuteNonQuery()
-			Return True
+			Return objHelp.Execute(strSQL, con, trn)
 		End Function
 
 		Private Function ValidateCAL() As Boolean

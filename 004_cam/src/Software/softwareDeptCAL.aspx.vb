@@ -103,8 +103,7 @@ Public Class DeptCAL
         sSQL &= "DeptID = " & DeptID & " AND "
         sSQL &= "SoftwareID = " & GetSoftwareID()
 
-        Dim cmd As New SqlCommand(sSQL, con, trn)
-        Return cmd.ExecuteNonQuery() >= 0
+        Return objHelp.Execute(sSQL, con, trn)
     End Function
 
     Private Function Insert(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Int16, ByVal CAL As Int16) As Boolean
@@ -117,8 +116,7 @@ Public Class DeptCAL
         sSQL &= CAL
         sSQL &= ")"
 
-        Dim cmd As New SqlCommand(sSQL, con, trn)
-        Return cmd.ExecuteNonQuery() >= 0
+        Return objHelp.Execute(sSQL, con, trn)
     End Function
 
     Private Function Update(ByVal con As SqlConnection, ByVal trn As SqlTransaction, ByVal DeptID As Int16, ByVal CAL As Int16) As Boolean
@@ -128,8 +126,7 @@ Public Class DeptCAL
         sSQL &= "DeptID = " & DeptID & " AND "
         sSQL &= "SoftwareID = " & GetSoftwareID()
 
-        Dim cmd As New SqlCommand(sSQL, con, trn)
-        Return cmd.ExecuteNonQuery() >= 0
+        Return objHelp.Execute(sSQL, con, trn)
     End Function
 
     Private Function ValidateCAL() As Boolean
