@@ -311,31 +311,33 @@ Public Class Service1
                     Time2Enabled = fTmp
                 End If
 
+                ' The clock is read once, so both slots are judged against the same minute.
+                Dim strNow As String = DateTime.Now.ToString("HH:mm")
                 If Time1Enabled Or Time2Enabled Then
                     If Time1Enabled Then
                         ' The times are compared as HH:mm strings, so seconds are ignored. For
                         ' example, 10:00:01 matches "10:00".
-                        If DateTime.Now.ToString("HH:mm") = dtTime1.ToString("HH:mm") Then
+                        If strNow = dtTime1.ToString("HH:mm") Then
                             ' Time1 Matched
                             If TryBeginScan() Then
                                 ocxEventLog.WriteEntry("ValdeNor client is ready to scan this computer.")
                                 ScanMe()
                                 ocxEventLog.WriteEntry("ValdeNor client finished to scan this computer.")
                             End If
-                        ElseIf Not (Time2Enabled AndAlso DateTime.Now.ToString("HH:mm") = dtTime2.ToString("HH:mm")) Then
+                        ElseIf Not (Time2Enabled AndAlso strNow = dtTime2.ToString("HH:mm")) Then
                             fRunning = False
                         End If
                     End If
 
                     If Time2Enabled Then
-                        If DateTime.Now.ToString("HH:mm") = dtTime2.ToString("HH:mm") Then
+                        If strNow = dtTime2.ToString("HH:mm") Then
                             ' Time2 Matched
                             If TryBeginScan() Then
                                 ocxEventLog.WriteEntry("ValdeNor client is ready to scan this computer.")
                                 ScanMe()
                                 ocxEventLog.WriteEntry("ValdeNor client finished to scan this computer.")
                             End If
-                        ElseIf Not (Time1Enabled AndAlso DateTime.Now.ToString("HH:mm") = dtTime1.ToString("HH:mm")) Then
+                        ElseIf Not (Time1Enabled AndAlso strNow = dtTime1.ToString("HH:mm")) Then
                             fRunning = False
                         End If
                     End If
