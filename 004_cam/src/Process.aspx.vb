@@ -481,7 +481,7 @@ Public Class Process
 
         If Not Request.Form("NIC") Is Nothing Then
             If Request.Form("NIC").IndexOf(" ,") >= 0 Then
-                NICName = Request.Form("NIC").Split(Chr(32))
+                NICName = Split(Request.Form("NIC"), " ,")
                 ReDim NICID(NICName.GetUpperBound(0))
             ElseIf Request.Form("NIC").IndexOf(",") >= 0 Then
                 NICName = Request.Form("NIC").Split(",")
@@ -494,7 +494,7 @@ Public Class Process
         End If
         If Not Request.Form("MAC") Is Nothing Then
             If Request.Form("MAC").IndexOf(" ,") >= 0 Then
-                MAC = Request.Form("MAC").Split(Chr(32))
+                MAC = Split(Request.Form("MAC"), " ,")
             ElseIf Request.Form("MAC").IndexOf(",") >= 0 Then
                 MAC = Request.Form("MAC").Split(",")
             Else
@@ -503,7 +503,7 @@ Public Class Process
             End If
         End If
         If Request.Form("Processor").IndexOf(" ,") >= 0 Then
-            CPU = Request.Form("Processor").Split(" ,")
+            CPU = Split(Request.Form("Processor"), " ,")
         ElseIf Request.Form("Processor").IndexOf(",") >= 0 Then
             CPU = Request.Form("Processor").Split(",")
         Else

@@ -2,6 +2,7 @@ Imports System.Collections.Generic
 Imports System.Data
 Imports System.Data.SqlClient
 Imports System.IO
+Imports System.Linq
 Imports System.Net
 Imports System.Text
 Imports System.Web
@@ -246,6 +247,15 @@ Namespace Web
             Assert.AreEqual(1, Count("SELECT COUNT(*) FROM NIC WHERE ComputerID = @p0", id))
             Assert.AreEqual("150 MB", CStr(SiteDb.Query("SELECT TotalSpace FROM Drives WHERE ComputerID = @p0 AND Drive = 'C'", id).Rows(0)(0)))
             Assert.AreEqual("4096 MB", page.Text("lblMemory"))
+
+            ' Names that hold spaces, posted with the " ," separator, are kept whole and beside their MACs.
+            PostScan(Tag & "-B", "Processor", "Intel Core i5 ,Intel Core i5", "NIC", "Intel PRO 1000 ,Realtek GbE",
+                     "MAC", "02-00-00-00-00-01 ,02-00-00-00-00-02")
+            id = ComputerID(Tag & "-B")
+            CollectionAssert.AreEqual({"Intel Core i5", "Intel Core i5"},
+                                      SiteDb.Query("SELECT Description FROM CPUs WHERE ComputerID = @p0", id).Rows.Cast(Of DataRow).Select(Function(r) CStr(r(0))))
+            CollectionAssert.AreEqual({"Intel PRO 1000|02-00-00-00-00-01", "Realtek GbE|02-00-00-00-00-02"},
+                                      SiteDb.Query("SELECT NICName, MAC FROM NIC WHERE ComputerID = @p0 ORDER BY MAC", id).Rows.Cast(Of DataRow).Select(Function(r) r(0) & "|" & r(1)))
         End Sub
 
         <Test()> Public Sub AScanWithNoSoftwareRecordsNoBlankTitleAndGoesOnToTheNetworkCards()
