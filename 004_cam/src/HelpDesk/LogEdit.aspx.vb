@@ -61,7 +61,7 @@ Public Class LogEdit
         Me.cboFromHour.Items.Add(objItem)
         objItem = New ListItem("", -1)
         Me.cboToHour.Items.Add(objItem)
-        For bHour = 1 To 24
+        For bHour = 0 To 23
             objItem = New ListItem(bHour, bHour)
             Me.cboFromHour.Items.Add(objItem)
             objItem = New ListItem(bHour, bHour)
@@ -180,11 +180,11 @@ Public Class LogEdit
         End If
 
         If Me.cboFromHour.SelectedIndex > 0 Then
-            objFromTime = System.Convert.ToDateTime(Me.cboFromHour.SelectedValue & ":" & Me.cboFromMinute.SelectedValue).ToString("HH:mm")
+            objFromTime = System.Convert.ToDateTime(Me.cboFromHour.SelectedValue & ":" & Math.Max(0, CInt(Me.cboFromMinute.SelectedValue))).ToString("HH:mm")
         End If
 
         If Me.cboToHour.SelectedIndex > 0 Then
-            objToTime = System.Convert.ToDateTime(Me.cboToHour.SelectedValue & ":" & Me.cboToMinute.SelectedValue).ToString("HH:mm")
+            objToTime = System.Convert.ToDateTime(Me.cboToHour.SelectedValue & ":" & Math.Max(0, CInt(Me.cboToMinute.SelectedValue))).ToString("HH:mm")
         End If
 
         ' Log vars
@@ -245,11 +245,11 @@ Public Class LogEdit
         Dim objToTime As String = ""
 
         If Me.cboFromHour.SelectedIndex > 0 Then
-            objFromTime = System.Convert.ToDateTime(Me.cboFromHour.SelectedValue & ":" & Me.cboFromMinute.SelectedValue).ToString("HH:mm")
+            objFromTime = System.Convert.ToDateTime(Me.cboFromHour.SelectedValue & ":" & Math.Max(0, CInt(Me.cboFromMinute.SelectedValue))).ToString("HH:mm")
         End If
 
         If Me.cboToHour.SelectedIndex > 0 Then
-            objToTime = System.Convert.ToDateTime(Me.cboToHour.SelectedValue & ":" & Me.cboToMinute.SelectedValue).ToString("HH:mm")
+            objToTime = System.Convert.ToDateTime(Me.cboToHour.SelectedValue & ":" & Math.Max(0, CInt(Me.cboToMinute.SelectedValue))).ToString("HH:mm")
         End If
 
         ' Check add / edit mode by id
@@ -284,13 +284,14 @@ Public Class LogEdit
             If Me.txtDescription.Text.Trim = "" Then
                 sSQL &= "NULL"
             Else
-                sSQL &= "'" & Me.txtDescription.Text.Trim.Replace("'", "''") & "'"
+                sSQL &= "N'" & Me.txtDescription.Text.Trim.Replace("'", "''") & "'"
             End If
 
             sSQL &= ")"
         Else
             ' Edit mode
             sSQL = "UPDATE JobLog SET "
+            sSQL &= "JobDate = '" & Me.txtDate.Text.Replace("'", "''") & "', "
             sSQL &= "StatusID = " & Me.cboStatus.SelectedValue & ", "
 
             If objFromTime = "" Then

@@ -197,13 +197,17 @@ Namespace HelpDesk
 
                 BindGrid()
                 ' Rebinding after a delete can leave SelectedIndex past the end of the shorter
-                ' list, so it is clamped to the last row. With no selection, CatID 0 is used for
-                ' the subcategory query.
+                ' list, so it is clamped to the last row. With no selection, or no row left, CatID
+                ' 0 is used for the subcategory query.
                 If dgItems.SelectedIndex < 0 Then
                     lblCatID.Text = CInt(0)
                 Else
                     If dgItems.SelectedIndex > dgItems.Items.Count - 1 Then dgItems.SelectedIndex = dgItems.Items.Count - 1
-                    lblCatID.Text = CType(dgItems.DataKeys(dgItems.SelectedIndex), String)
+                    If dgItems.SelectedIndex < 0 Then
+                        lblCatID.Text = CInt(0)
+                    Else
+                        lblCatID.Text = CType(dgItems.DataKeys(dgItems.SelectedIndex), String)
+                    End If
                 End If
                 BindSubCats()
             End If

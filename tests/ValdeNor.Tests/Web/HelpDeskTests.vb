@@ -339,7 +339,17 @@ Namespace Web
             CollectionAssert.AreEqual({"", "2024-03-05", "完成", "09:30", "10:15", "更换硬盘"}, s.Rows("dgActivities")(1))
             Assert.AreEqual("完成", s.Text("lblStatus"))
 
-            TickRow(s, "dgActivities", "2024-03-05")
+            ' The date is changed too; a minute left blank is on the hour, and the hour after midnight is 0.
+            Follow(s, "2024-03-05")
+            s.SetField("txtDate", "2024-03-06")
+            s.SelectText("cboFromHour", "0")
+            s.SelectText("cboToMinute", "")
+            s.Click("cmdSave")
+            Assert.IsTrue(Saved(s), s.Text("divError"))
+            s.GetPage(Root & "JobLog.aspx?JobID=" & id)
+            CollectionAssert.AreEqual({"", "2024-03-06", "完成", "00:30", "10:00", "更换硬盘"}, s.Rows("dgActivities")(1))
+
+            TickRow(s, "dgActivities", "2024-03-06")
             s.PostBack("cmdDeleteActivity")
             Assert.AreEqual(1, s.Rows("dgActivities").Count, "only the header is left")
         End Sub
@@ -421,6 +431,31 @@ Namespace Web
 
         <Test()> Public Sub SolutionCategoriesAndSolutionsAreKept()
             CategoriesAndItems("Solutions.aspx", "SolutionCatEdit.aspx", "新增解决方案")
+
+            ' With a category picked, deleting every category leaves an empty list. The seeded rows are put back.
+            Dim tables As String() = {"SolutionCats", "SolutionSubCats", "JobSolutions"}
+            Dim saved As DataTable() = tables.Select(Function(n) SiteDb.Query("SELECT * FROM " & n)).ToArray()
+            Try
+                SiteDb.Execute("DELETE FROM JobSolutions")
+                Dim s As WebSession = WebSession.LogIn()
+                s.GetPage(Root & "Solutions.aspx")
+                ClickLink(s, "dgItems", CStr(saved(0).Rows(0)("CatName")))
+                For Each r As DataRow In saved(0).Rows
+                    TickRow(s, "dgItems", CStr(r("CatName")))
+                Next
+                s.PostBack("cmdDelete")
+                Assert.AreEqual(200, s.Status)
+                Assert.AreEqual(1, s.Rows("dgItems").Count, "only the header is left")
+            Finally
+                SiteDb.Execute("DELETE FROM JobSolutions")
+                SiteDb.Execute("DELETE FROM SolutionCats")
+                For i As Integer = 0 To tables.Length - 1
+                    Dim names As String() = saved(i).Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName).ToArray()
+                    For Each r As DataRow In saved(i).Rows
+                        SiteDb.Execute("INSERT INTO " & tables(i) & " (" & String.Join(", ", names) & ") VALUES (@p" & String.Join(", @p", Enumerable.Range(0, names.Length)) & ")", r.ItemArray)
+                    Next
+                Next
+            End Try
         End Sub
 
         <Test()> Public Sub SuppliersAreAddedEditedAndDeleted()
