@@ -148,7 +148,7 @@ Public Class JobStat
     End Sub
 
     ''' <summary>
-    ''' Expects tblResult row 0 to be the header from BindResultHeader, and ds sorted by RowName
+    ''' Expects tblResult row 0 to be the header from BindResultHeader, and ds sorted by RowName and RowID
     ''' with RowID, RowName, ColID, ColName and JobCount columns.
     ''' </summary>
     Private Sub BindResultContent(ByVal ds As DataSet, ByVal dsHead As DataSet)
@@ -264,7 +264,7 @@ Public Class JobStat
                 End Select
 
                 '判斷該行是否在當前行內
-                If Convert.ToString(dr.Item("RowName")) <> strPrevRowName Then
+                If tr Is Nothing OrElse Convert.ToString(dr.Item("RowName")) <> strPrevRowName OrElse Convert.ToString(dr.Item("RowID")) <> strRowID Then
 
                     If Not tr Is Nothing Then
                         '加入行總數
@@ -283,8 +283,8 @@ Public Class JobStat
                     End If
                     intJobCount = 0
 
-                    strRowID = dr.Item("RowID")
-                    strPrevRowName = dr.Item("RowName")
+                    strRowID = Convert.ToString(dr.Item("RowID"))
+                    strPrevRowName = Convert.ToString(dr.Item("RowName"))
 
                     tr = New System.Web.UI.HtmlControls.HtmlTableRow
                     tr.BgColor = "white"
@@ -292,7 +292,7 @@ Public Class JobStat
                     '加入行頭
                     td = New System.Web.UI.HtmlControls.HtmlTableCell
                     ' InnerText encodes the value, so names from free-text columns render as text.
-                    td.InnerText = dr.Item("RowName")
+                    td.InnerText = Convert.ToString(dr.Item("RowName"))
                     td.NoWrap = True
                     tr.Cells.Add(td)
 
@@ -731,7 +731,7 @@ Public Class JobStat
             End Select
 
             ' BindResultContent relies on this ordering to group cells into table rows.
-            strSQL &= "ORDER BY RowName "
+            strSQL &= "ORDER BY RowName, RowID "
 
 
             'Retrieve data

@@ -78,6 +78,9 @@ Public Class SoftwareStat
 
             dsResult = GetData()
 
+            ' Two change handlers can run in one postback, so the table is emptied before each build.
+            tblResult.Rows.Clear()
+
             ' GetColumnNames and GetData return Nothing after a failure. The exception that
             ' follows is caught below and added to the error text.
             If dsColumnNames.Tables(0).Rows.Count = 0 Then

@@ -265,6 +265,11 @@ Namespace Web
             s.PostBack("txtName")
             Assert.AreEqual("", s.Text("lblErrorMsg"))
             Assert.AreEqual("1", Count("tblResult", "RptWord" & T, col))
+            ' The name and the option changed before one post: the table is built once.
+            s.SetField("txtName", T)
+            s.SetField("cboOption", "1")
+            s.PostBack("")
+            Assert.AreEqual(1, s.Doc.DocumentNode.SelectNodes("//table[@id='tblResult']/tr[normalize-space(td[1])='名称']").Count)
         End Sub
 
         ''' <summary>DepartmentalSoftwareStat: the place of the fixture's department in the header; its cells in a
@@ -376,6 +381,23 @@ Namespace Web
             Pick("cboStatus", "< 未完成 >")
             Assert.AreEqual("1", Count("tblResult", Names(0), "总数"))
             Assert.IsNull(RowOf("tblResult", Names(1)))
+            ' A job whose OS is empty sorts first; BIOS NULL (job 1) and '' (this job) are two groups of one name.
+            SiteDb.Execute("INSERT INTO Jobs (JobID, ComputerName, MachineType, OS, BiosVersion, ProblemSubCatID, SID, CreateOn, Severity, Priority, StatusID) " &
+                           "VALUES (@p0, @p1, '工作站', '', '', 1, @p2, @p3, 1, 1, 1)", Job3 + 1, Names(2), SI, Now)
+            Try
+                Pick("cboRowFields", 9)
+                Assert.AreEqual("", s.Text("lblErrorMsg"))
+                Assert.AreEqual("1", Count("tblResult", "OS", "总数"))
+                Pick("cboRowFields", 3)
+                Dim totals As New List(Of String)
+                For Each tr As HtmlNode In s.Doc.DocumentNode.SelectNodes("//table[@id='tblResult']/tr")
+                    Dim tds As HtmlNodeCollection = tr.SelectNodes("td")
+                    If HttpUtility.HtmlDecode(tds(0).InnerText).Trim = "< 未設定 >" Then totals.Add(HttpUtility.HtmlDecode(tds(tds.Count - 1).InnerText).Trim)
+                Next
+                CollectionAssert.AreEqual({"1", "1"}, totals)
+            Finally
+                SiteDb.Execute("DELETE FROM Jobs WHERE JobID = @p0", Job3 + 1)
+            End Try
         End Sub
     End Class
 End Namespace
