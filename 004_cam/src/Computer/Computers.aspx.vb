@@ -84,6 +84,8 @@ Public Class Computers
                 BindDrives()
                 ' load NIC List
                 BindNIC()
+                ' load disk list
+                BindDisks()
                 'load peripherals list
                 BindPeripherals()
                 'load software list

@@ -304,12 +304,16 @@ Namespace Web
                 s.SetField(box, "")
             Next
             Save()
+            ' A disk recorded after the page was shown, as a scan records one, is listed after the reload.
+            SiteDb.Execute("INSERT INTO Disks (DiskID, ComputerID, DeviceID, Model, Interface, Capacity) " &
+                           "SELECT ISNULL(MAX(DiskID), 0) + 1, @p0, 'sdz', @p1, 'SCSI', 1000000 FROM Disks", CInt(id), "Disk " & prefix)
             ' The edit popup reloads its opener as popupDone does: chkReload ticked, the form posted.
             page.Check("chkReload", True)
             page.PostBack("")
             For Each label As String In New String() {"lblOwner", "lblMAExpiry", "lblMANo", "lblRemark"}
                 Assert.AreEqual("", page.Text(label), label)
             Next
+            StringAssert.Contains("Disk " & prefix, page.PageText())
         End Sub
 
         <Test()> Public Sub ANameInUseIsRefused()
