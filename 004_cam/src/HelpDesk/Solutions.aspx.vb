@@ -199,15 +199,11 @@ Namespace HelpDesk
                 ' Rebinding after a delete can leave SelectedIndex past the end of the shorter
                 ' list, so it is clamped to the last row. With no selection, or no row left, CatID
                 ' 0 is used for the subcategory query.
+                If dgItems.SelectedIndex > dgItems.Items.Count - 1 Then dgItems.SelectedIndex = dgItems.Items.Count - 1
                 If dgItems.SelectedIndex < 0 Then
                     lblCatID.Text = CInt(0)
                 Else
-                    If dgItems.SelectedIndex > dgItems.Items.Count - 1 Then dgItems.SelectedIndex = dgItems.Items.Count - 1
-                    If dgItems.SelectedIndex < 0 Then
-                        lblCatID.Text = CInt(0)
-                    Else
-                        lblCatID.Text = CType(dgItems.DataKeys(dgItems.SelectedIndex), String)
-                    End If
+                    lblCatID.Text = CType(dgItems.DataKeys(dgItems.SelectedIndex), String)
                 End If
                 BindSubCats()
             End If
